@@ -42,10 +42,10 @@ Public Class FrmJuntar
 
     Private Sub FrmJuntar_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         TxbSQLSvr.Text = Net.Dns.GetHostName & "\SQLEXPRESS,1433"
-        mPathRootBin = CurDir() & "\"
-        mPathRootBin = "C:\SepPdv\"
+        mPathRootBin = CurDir() & "/"
+        mPathRootBin = Path.GetFullPath("C:/SepPdv/")
         Directory.CreateDirectory(mPathRootBin)
-        strDatFile = mPathRootBin & "\" & Path.GetFileNameWithoutExtension(Application.ExecutablePath) & ".dat"
+        strDatFile = mPathRootBin & "/" & Path.GetFileNameWithoutExtension(Application.ExecutablePath) & ".dat"
         ReadDatFile()
         TxbSQLSvr.Text = strServerName
 
@@ -83,7 +83,7 @@ Public Class FrmJuntar
         ' The dialog opens in the current year's backup folder.
         strFile = DateTime.Now.ToString("yyyy")
         Dim fichero As New System.Windows.Forms.OpenFileDialog With {
-                .InitialDirectory = "C:\SierraBDBak\Pdv\" & strFile,
+                .InitialDirectory = "C:/SierraBDBak/Pdv/" & strFile,
                 .FileName = "",
                 .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
 
@@ -109,7 +109,7 @@ Public Class FrmJuntar
         Dim strFile As String
         strFile = DateTime.Now.ToString("yyyy")
         Dim fichero As New System.Windows.Forms.OpenFileDialog With {
-                .InitialDirectory = "C:\SierraBDBak\Pdv\" & strFile,
+                .InitialDirectory = "C:/SierraBDBak/Pdv/" & strFile,
                 .FileName = "",
                 .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
 
@@ -182,7 +182,7 @@ Public Class FrmJuntar
             If File.Exists(strFile) Then
                 ' tmpBD holds the extracted files. Any database already using this name is dropped
                 ' next so the attach can reuse the name.
-                Directory.CreateDirectory(mPathRootBin & "tmpBD\")
+                Directory.CreateDirectory(mPathRootBin & "tmpBD/")
                 ' 2 - Clean BD
 
                 If SQLCmdDrop(strDBName) Then
@@ -190,7 +190,7 @@ Public Class FrmJuntar
                     intBar = 16
                     strMsg = "Extrayendo archivos."
                     BGWLeer.ReportProgress(100)
-                    If Extract7z(strFile, mPathRootBin & "tmpBD\" & strDBName) Then
+                    If Extract7z(strFile, mPathRootBin & "tmpBD/" & strDBName) Then
                         ' 4 - Attach Db
                         intBar = 32
                         strMsg = "Adjuntando BD."
@@ -210,7 +210,7 @@ Public Class FrmJuntar
                                 SQLCmdDrop(strDBName)
                                 ' The drop must come first. While the database is attached, the
                                 ' server holds its files open and the folder cannot be deleted.
-                                Directory.Delete(mPathRootBin & "tmpBD\", True)
+                                Directory.Delete(mPathRootBin & "tmpBD/", True)
 
                                 intBar = 80
                                 strMsg = "Calculando Totales."
@@ -790,14 +790,14 @@ Public Class FrmJuntar
                 resName = resEntry.Key.ToString
                 resFilename = resEntry.Key.ToString.Replace("_", ".")
                 resData = resEntry.Value
-                If Not File.Exists(CurDir() & "\" & resFilename) Then
-                    File.WriteAllBytes(CurDir() & "\" & resFilename, resData)
-                    mlstResourceFiles.Add(CurDir() & "\" & resFilename)
+                If Not File.Exists(CurDir() & "/" & resFilename) Then
+                    File.WriteAllBytes(CurDir() & "/" & resFilename, resData)
+                    mlstResourceFiles.Add(CurDir() & "/" & resFilename)
                 End If
 
                 Try
                     If Not File.Exists(mPathRootBin + resFilename) Then
-                        File.Copy(CurDir() & "\" & resFilename, mPathRootBin + resFilename, False)
+                        File.Copy(CurDir() & "/" & resFilename, mPathRootBin + resFilename, False)
                     End If
 
                 Catch ex As Exception
@@ -853,11 +853,11 @@ Public Class FrmJuntar
         Dim strCmdText, strConnCmd As String
 
         Try
-            ' Files are expected at tmpBD\<dbName>\bdpdv\<dbName without _SepPdv>_Data.MDF and
+            ' Files are expected at tmpBD/<dbName>/bdpdv/<dbName without _SepPdv>_Data.MDF and
             ' _Log.LDF. For a name with no suffix, such as the save path, that is the name
             ' RenameDBFiles produced.
-            Dim strMDFFile As String = mPathRootBin & "tmpBD\" & dbName & "\bdpdv\" & dbName.Replace("_SepPdv", "") & "_Data.MDF"
-            Dim strLDFFile As String = mPathRootBin & "tmpBD\" & dbName & "\bdpdv\" & dbName.Replace("_SepPdv", "") & "_Log.LDF"
+            Dim strMDFFile As String = mPathRootBin & "tmpBD/" & dbName & "/bdpdv/" & dbName.Replace("_SepPdv", "") & "_Data.MDF"
+            Dim strLDFFile As String = mPathRootBin & "tmpBD/" & dbName & "/bdpdv/" & dbName.Replace("_SepPdv", "") & "_Log.LDF"
 
             If File.Exists(strMDFFile) Then
                 If File.Exists(strLDFFile) Then
@@ -1791,17 +1791,17 @@ SELECT 0"
 
         strFolderBK = Path.GetDirectoryName(strBKFilePath)
         strNameBk = Path.GetFileName(strBKFilePath)
-        strFolderBK &= "\Original"
+        strFolderBK &= "/Original"
         Dim strHoraOrg As String = File.GetLastWriteTime(strBKFilePath).ToString("yyyyMMdd_HHmmss")
         strHoraOrg = DateTime.Now.ToString("yyyyMMdd_HHmmss")
-        strFileNameBk = strFolderBK & "\" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
-        strFileNameBk_T = strFolderBK & "\" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strHoraOrg & Path.GetExtension(strBKFilePath)
+        strFileNameBk = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
+        strFileNameBk_T = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strHoraOrg & Path.GetExtension(strBKFilePath)
         dtFecVtaNew = DTP1.Value
         strDBNameNew = "BDPdv" & dtFecVtaNew.ToString("yyyyMMdd")
         Dim strYear = dtFecVtaNew.ToString("yyyy")
         ' The new backup goes to the year folder of the chosen date, named BK plus the date as
         ' yyyyMMdd. The database name uses the same yyyyMMdd, so the zip and its files agree.
-        strNewZipName = "C:\SierraBDBak\Pdv\" & strYear & "\BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip"
+        strNewZipName = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strYear & "/BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip")
 
         Pb1.Value = 0
         Pb1.Maximum = 100
@@ -1832,7 +1832,7 @@ SELECT 0"
             intBar = 12
             strMsg = "Extrayendo archivos."
             BGWGrabar.ReportProgress(100)
-            If Extract7z(strBKFilePath, mPathRootBin & "tmpBD\" & strDBNameNew) Then
+            If Extract7z(strBKFilePath, mPathRootBin & "tmpBD/" & strDBNameNew) Then
                 intBar = 24
                 strMsg = "Renombrando archivos."
                 BGWGrabar.ReportProgress(100)
@@ -1843,7 +1843,7 @@ SELECT 0"
                 stNewFile = Path.GetFileNameWithoutExtension(strBKFilePath)
                 stNewFile = stNewFile.Replace("BK", "")
                 stNewFile = "BDPdv" & stNewFile
-                If RenameDBFiles(stNewFile, strDBNameNew, mPathRootBin & "tmpBD\" & strDBNameNew) Then
+                If RenameDBFiles(stNewFile, strDBNameNew, mPathRootBin & "tmpBD/" & strDBNameNew) Then
                     intBar = 36
                     strMsg = "Adjuntando BD."
                     BGWGrabar.ReportProgress(100)
@@ -1900,10 +1900,10 @@ SELECT 0"
                                     intBar = 96
                                     strMsg = "Creando archivos."
                                     BGWGrabar.ReportProgress(100)
-                                    ' With the "\*" wildcard, 7-Zip stores paths relative to the
-                                    ' folder, so the zip again holds the BdPdv subfolder that
+                                    ' With the "/*" wildcard, 7-Zip stores paths relative to the
+                                    ' folder, so the zip again holds the bdpdv subfolder that
                                     ' extraction and SQLCmdAttach expect.
-                                    If AddTo7z(strNewZipName, mPathRootBin & "tmpBD\" & strDBNameNew & "\*") Then
+                                    If AddTo7z(strNewZipName, mPathRootBin & "tmpBD/" & strDBNameNew & "/*") Then
                                         bolProc = True
                                     End If
 
@@ -2114,12 +2114,12 @@ SELECT 0"
 
         Dim MDFFileChk, LDFFileChk As String
         'Files
-        MDFFile = pathFiles + "\BdPdv\" & dbName & "_Data.MDF"
-        LDFFile = pathFiles + "\BdPdv\" & dbName & "_Log.LDF"
+        MDFFile = pathFiles + "/bdpdv/" & dbName & "_Data.MDF"
+        LDFFile = pathFiles + "/bdpdv/" & dbName & "_Log.LDF"
         MDFFileNew = dbNewName & "_Data.MDF"
         LDFFileNew = dbNewName & "_Log.LDF"
-        MDFFileChk = pathFiles + "\BdPdv\" & dbNewName & "_Data.MDF"
-        LDFFileChk = pathFiles + "\BdPdv\" & dbNewName & "_Log.LDF"
+        MDFFileChk = pathFiles + "/bdpdv/" & dbNewName & "_Data.MDF"
+        LDFFileChk = pathFiles + "/bdpdv/" & dbNewName & "_Log.LDF"
 
         Try
             If File.Exists(MDFFileChk) = False Then

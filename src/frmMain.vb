@@ -40,10 +40,10 @@ Public Class FrmMain
 
     Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
         TxbSQLSvr.Text = System.Net.Dns.GetHostName() & "\SQLEXPRESS,1433"
-        mPathRootBin = CurDir() & "\"
-        mPathRootBin = "C:\SepPdv\"
+        mPathRootBin = CurDir() & "/"
+        mPathRootBin = Path.GetFullPath("C:/SepPdv/")
         Directory.CreateDirectory(mPathRootBin)
-        strDatFile = mPathRootBin + "\" + Path.GetFileNameWithoutExtension(Application.ExecutablePath) + ".dat"
+        strDatFile = mPathRootBin + "/" + Path.GetFileNameWithoutExtension(Application.ExecutablePath) + ".dat"
 
         'cargar archivo dat
         ReadDatFile()
@@ -83,7 +83,7 @@ Public Class FrmMain
         Else
             Dim strYYYY As String = Date.Now.ToString("yyyy")
             ' Opens in the current year's backup folder and lists BK*.zip files first.
-            Dim dlgOpen As New OpenFileDialog With {.InitialDirectory = "C:\SierraBDBak\Pdv\" & strYYYY, .FileName = "", .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
+            Dim dlgOpen As New OpenFileDialog With {.InitialDirectory = "C:/SierraBDBak/Pdv/" & strYYYY, .FileName = "", .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
             If dlgOpen.ShowDialog() = DialogResult.OK Then
                 strBKFilePath = dlgOpen.FileName
                 LeerVenta()
@@ -133,7 +133,7 @@ Public Class FrmMain
             If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
 
             If File.Exists(strFile) Then
-                Directory.CreateDirectory(mPathRootBin & "tmpBD\")
+                Directory.CreateDirectory(mPathRootBin & "tmpBD/")
 
                 ' Any database left under this name from an earlier run is dropped first, so the
                 ' attach below does not collide with it. SQLCmdDrop also reports success when
@@ -142,7 +142,7 @@ Public Class FrmMain
                     intBar = 16 : strMsg = "Extrayendo archivos."
                     If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
 
-                    If Extract7z(strFile, mPathRootBin & "tmpBD\" & strDBName) Then
+                    If Extract7z(strFile, mPathRootBin & "tmpBD/" & strDBName) Then
                         intBar = 32 : strMsg = "Adjuntando BD."
                         If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
 
@@ -159,7 +159,7 @@ Public Class FrmMain
                                 ' removed.
                                 SQLCmdDrop(strDBName)
 
-                                Directory.Delete(mPathRootBin & "tmpBD\", True)
+                                Directory.Delete(mPathRootBin & "tmpBD/", True)
                                 intBar = 80 : strMsg = "Calculando Totales."
                                 If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
 
@@ -459,19 +459,19 @@ Public Class FrmMain
             For Each strEntry As DictionaryEntry In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True)
                 Dim strName As String = strEntry.Key.ToString()
                 strName = strEntry.Key.ToString.Replace("_", ".")
-                If Not File.Exists(CurDir() & "\" & strName) Then
+                If Not File.Exists(CurDir() & "/" & strName) Then
 
                     ' strEntry.Value is passed late-bound. A resource that is not a byte array
                     ' throws, and the outer catch then ends the loop for all remaining entries.
-                    File.WriteAllBytes(CurDir() & "\" & strName, strEntry.Value)
+                    File.WriteAllBytes(CurDir() & "/" & strName, strEntry.Value)
 
                     ' Only files written in this run are listed.
-                    mlstResourceFiles.Add(CurDir() & "\" & strName)
+                    mlstResourceFiles.Add(CurDir() & "/" & strName)
                 End If
                 Try
                     If Not File.Exists(mPathRootBin & strName) Then
                         ' Copy failures are ignored per file.
-                        File.Copy(CurDir() & "\" & strName, mPathRootBin & strName, False)
+                        File.Copy(CurDir() & "/" & strName, mPathRootBin & strName, False)
                     End If
                 Catch ex As Exception
                 End Try
@@ -539,8 +539,8 @@ Public Class FrmMain
 
             ' The archive must hold a bdpdv folder with <name>_Data.MDF and <name>_Log.LDF, where
             ' <name> is dbName without "_SepPdv".
-            Dim strMDFFile As String = mPathRootBin & "tmpBD\" & dbName & "\bdpdv\" & dbName.Replace("_SepPdv", "") & "_Data.MDF"
-            Dim strLDFFile As String = mPathRootBin & "tmpBD\" & dbName & "\bdpdv\" & dbName.Replace("_SepPdv", "") & "_Log.LDF"
+            Dim strMDFFile As String = mPathRootBin & "tmpBD/" & dbName & "/bdpdv/" & dbName.Replace("_SepPdv", "") & "_Data.MDF"
+            Dim strLDFFile As String = mPathRootBin & "tmpBD/" & dbName & "/bdpdv/" & dbName.Replace("_SepPdv", "") & "_Log.LDF"
 
             If File.Exists(strMDFFile) Then
                 If File.Exists(strLDFFile) Then
@@ -850,21 +850,21 @@ Public Class FrmMain
 
         strFolderBK = Path.GetDirectoryName(strBKFilePath)
         strNameBk = Path.GetFileName(strBKFilePath)
-        strFolderBK += "\Original"
+        strFolderBK += "/Original"
         Dim strOrgDate As String = File.GetLastWriteTime(strBKFilePath).ToString("yyyyMMdd_HHmmss")
         strOrgDate = Date.Now.ToString("yyyyMMdd_HHmmss")
         ' Backups go to an "Original" folder beside the opened file. strFileNameBk keeps the
         ' opened name. strFileNameBk_T adds the current time, e.g. name_yyyyMMdd_HHmmss.zip, and
         ' is used when strFileNameBk already exists, so no backup is overwritten.
-        strFileNameBk = strFolderBK & "\" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
-        strFileNameBk_T = strFolderBK & "\" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strOrgDate & Path.GetExtension(strBKFilePath)
+        strFileNameBk = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
+        strFileNameBk_T = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strOrgDate & Path.GetExtension(strBKFilePath)
 
         dtFecVtaNew = DTP1.Value
         ' The new database and zip are named after the chosen date, and the zip goes into that
         ' date's year folder.
         strDBNameNew = "BDPdv" & dtFecVtaNew.ToString("yyyyMMdd")
         Dim strYYYY As String = dtFecVtaNew.ToString("yyyy")
-        strNewZipName = "C:\SierraBDBak\Pdv\" & strYYYY & "\BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip"
+        strNewZipName = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strYYYY & "/BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip")
 
         Pb1.Value = 0
         Pb1.Maximum = 100
@@ -907,7 +907,7 @@ Public Class FrmMain
 
             intBar = 12 : strMsg = "Extrayendo archivos."
             BGWGrabar.ReportProgress(100)
-            If Extract7z(strBKFilePath, mPathRootBin & "tmpBD\" & strDBNameNew) Then
+            If Extract7z(strBKFilePath, mPathRootBin & "tmpBD/" & strDBNameNew) Then
                 intBar = 24 : strMsg = "Renombrando archivos."
                 BGWGrabar.ReportProgress(100)
 
@@ -917,7 +917,7 @@ Public Class FrmMain
                 Dim strBKFileDB As String = Path.GetFileNameWithoutExtension(strBKFilePath)
                 strBKFileDB = strBKFileDB.Replace("BK", "")
                 strBKFileDB = "BDPdv" & strBKFileDB
-                If RenameDBFiles(strBKFileDB, strDBNameNew, mPathRootBin & "tmpBD\" & strDBNameNew) Then
+                If RenameDBFiles(strBKFileDB, strDBNameNew, mPathRootBin & "tmpBD/" & strDBNameNew) Then
                     intBar = 36 : strMsg = "Adjuntando BD."
                     BGWGrabar.ReportProgress(100)
                     If SQLCmdAttach(strDBNameNew) Then
@@ -964,10 +964,10 @@ Public Class FrmMain
                                     End Try
                                     intBar = 96 : strMsg = "Creando archivos."
                                     BGWGrabar.ReportProgress(100)
-                                    ' The "\*" wildcard takes the folder's contents, so the zip
+                                    ' The "/*" wildcard takes the folder's contents, so the zip
                                     ' holds the bdpdv folder at its root. That is the layout
                                     ' SQLCmdAttach expects on the next read.
-                                    If AddTo7z(strNewZipName, mPathRootBin & "tmpBD\" & strDBNameNew & "\*") Then
+                                    If AddTo7z(strNewZipName, mPathRootBin & "tmpBD/" & strDBNameNew & "/*") Then
                                         bolProc = True
                                     End If
                                 Else
@@ -1085,17 +1085,16 @@ Public Class FrmMain
 
     Public Function RenameDBFiles(ByVal dbName As String, ByVal dbNewName As String, ByVal pathFiles As String)
         Dim bolRes As Boolean = False
-        Dim strMDF As String = pathFiles & "\BdPdv\" & dbName & "_Data.MDF"
-        Dim strLDF As String = pathFiles & "\BdPdv\" & dbName & "_Log.LDF"
+        Dim strMDF As String = pathFiles & "/bdpdv/" & dbName & "_Data.MDF"
+        Dim strLDF As String = pathFiles & "/bdpdv/" & dbName & "_Log.LDF"
         Dim strNewMDF As String = dbNewName & "_Data.MDF"
         Dim strNewLDF As String = dbNewName & "_Log.LDF"
 
-        Dim strNewMDFPath As String = pathFiles & "\BdPdv\" & dbNewName & "_Data.MDF"
-        Dim strNewLDFPath As String = pathFiles & "\BdPdv\" & dbNewName & "_Log.LDF"
+        Dim strNewMDFPath As String = pathFiles & "/bdpdv/" & dbNewName & "_Data.MDF"
+        Dim strNewLDFPath As String = pathFiles & "/bdpdv/" & dbNewName & "_Log.LDF"
         Try
             ' The rename is skipped when a file with the new name already exists. This covers the
-            ' date change, where the two names differ only in case ("BDPdv" and "BdPdv") and so
-            ' refer to the same file on Windows.
+            ' date change, where the old and new names are the same.
             If Not File.Exists(strNewMDFPath) Then
                 ' RenameFile takes only the new file name, not a path.
                 My.Computer.FileSystem.RenameFile(strMDF, strNewMDF)
@@ -1180,22 +1179,22 @@ Public Class FrmMain
 
         strFolderBK = Path.GetDirectoryName(strBKFilePath)
         strNameBk = Path.GetFileName(strBKFilePath)
-        strFolderBK += "\Original"
+        strFolderBK += "/Original"
         Dim strOrgDate As String
 
         strOrgDate = Date.Now.ToString("yyyyMMdd_HHmmss")
-        strFileNameBk = strFolderBK & "\" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
-        strFileNameBk_T = strFolderBK & "\" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strOrgDate & Path.GetExtension(strBKFilePath)
+        strFileNameBk = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
+        strFileNameBk_T = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strOrgDate & Path.GetExtension(strBKFilePath)
 
         dtFecVtaNew = DTP1.Value
         Dim stBKFileDB = Path.GetFileNameWithoutExtension(strBKFilePath)
         stBKFileDB = stBKFileDB.Replace("BK", "")
-        ' Built from the opened file, so this matches the name inside the archive apart from case.
-        strDBNameNew = "BdPdv" & stBKFileDB
+        ' Built from the opened file, so this matches the name inside the archive.
+        strDBNameNew = "BDPdv" & stBKFileDB
 
 
         Dim strYYYY As String = dtFecVtaNew.ToString("yyyy")
-        strNewZipName = "C:\SierraBDBak\Pdv\" & strYYYY & "\BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip"
+        strNewZipName = "C:/SierraBDBak/Pdv/" & strYYYY & "/BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip"
         ' The output zip is the opened file itself, so the worker moves the original into Original
         ' before zipping.
         strNewZipName = strBKFilePath
@@ -1228,14 +1227,14 @@ Public Class FrmMain
 
             intBar = 12 : strMsg = "Extrayendo archivos."
             BGWDate.ReportProgress(100)
-            If Extract7z(strBKFilePath, mPathRootBin & "tmpBD\" & strDBNameNew) Then
+            If Extract7z(strBKFilePath, mPathRootBin & "tmpBD/" & strDBNameNew) Then
                 intBar = 24 : strMsg = "Renombrando archivos."
                 BGWDate.ReportProgress(100)
 
                 Dim strBKFileDB As String = Path.GetFileNameWithoutExtension(strBKFilePath)
                 strBKFileDB = strBKFileDB.Replace("BK", "")
                 strBKFileDB = "BDPdv" & strBKFileDB
-                If RenameDBFiles(strBKFileDB, strDBNameNew, mPathRootBin & "tmpBD\" & strDBNameNew) Then
+                If RenameDBFiles(strBKFileDB, strDBNameNew, mPathRootBin & "tmpBD/" & strDBNameNew) Then
                     intBar = 36 : strMsg = "Adjuntando BD."
                     BGWDate.ReportProgress(100)
                     If SQLCmdAttach(strDBNameNew) Then
@@ -1273,7 +1272,7 @@ Public Class FrmMain
                                     End Try
                                     intBar = 96 : strMsg = "Creando archivos."
                                     BGWDate.ReportProgress(100)
-                                    If AddTo7z(strNewZipName, mPathRootBin & "tmpBD\" & strDBNameNew & "\*") Then
+                                    If AddTo7z(strNewZipName, mPathRootBin & "tmpBD/" & strDBNameNew & "/*") Then
                                         bolProc = True
                                     End If
                                 Else
