@@ -26,13 +26,23 @@ Module TestHelp
     End Function
 
     ''' <summary>
-    ''' While it runs, closes every open form whose title is not in keep, and records the titles.
+    ''' While it runs, answers each file dialog with the next of files, as a user typing the name
+    ''' and clicking Open, and closes every other form not in keep, recording its title.
     ''' </summary>
     Function CloseOthers(ByVal seen As List(Of String), ByVal ParamArray keep() As Form) As Timer
+        Return AnswerDialogs(New Queue(Of String), seen, keep)
+    End Function
+
+    Function AnswerDialogs(ByVal files As Queue(Of String), ByVal seen As List(Of String), ByVal ParamArray keep() As Form) As Timer
         Dim tmr As New Timer With {.Interval = 200}
         AddHandler tmr.Tick, Sub()
                                  For Each frm As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                     If Not keep.Contains(frm) Then
+                                     If keep.Contains(frm) Then Continue For
+                                     If frm.Text = "Open" AndAlso files.Count > 0 Then
+                                         Dim ctls As List(Of Control) = frm.Controls.Cast(Of Control)().ToList()
+                                         ctls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = files.Dequeue()
+                                         ctls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
+                                     Else
                                          seen.Add(frm.Text)
                                          frm.Close()
                                      End If
@@ -40,5 +50,51 @@ Module TestHelp
                              End Sub
         tmr.Start()
         Return tmr
+    End Function
+
+    ReadOnly Property RepoRoot As String
+        Get
+            Return Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", ".."))
+        End Get
+    End Property
+
+    Private srvProcess As Process
+    Private strServer As String
+
+    ''' <summary>The SQL Server stand-in, started once on a free port; its Instancia name.</summary>
+    Function Server() As String
+        If strServer IsNot Nothing Then Return strServer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim intPort As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        srvProcess = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(RepoRoot, "stubs", "SqlServer", "bin", "SqlServer.exe") & """ " & intPort) With
+                                   {.UseShellExecute = False, .RedirectStandardOutput = True})
+        AddHandler srvProcess.OutputDataReceived, Sub(o, e) File.AppendAllText(Path.Combine(Path.GetTempPath(), "SepPdvSqlServer.log"), e.Data & vbLf)
+        srvProcess.BeginOutputReadLine()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() srvProcess.Kill()
+        Assert.True(WaitFor(Function()
+                                Try
+                                    Using tcp As New Net.Sockets.TcpClient("127.0.0.1", intPort)
+                                        Return True
+                                    End Using
+                                Catch ex As Exception
+                                    Return False
+                                End Try
+                            End Function, 30))
+        strServer = "127.0.0.1," & intPort
+        Return strServer
+    End Function
+
+    ''' <summary>Zips a sample sale of stubs/SqlServer/samples as the backup C:/SierraBDBak/Pdv/2026/BK(day).zip.</summary>
+    Function ZipSample(ByVal strDay As String, Optional ByVal strAs As String = Nothing) As String
+        Dim strZip As String = Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK" & If(strAs, strDay) & ".zip")
+        Dim strSrc As String = Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay)
+        Using p As Process = Process.Start(New ProcessStartInfo("7za", "a -tzip """ & strZip & """ """ & strSrc & "/*""") With
+                                           {.UseShellExecute = False, .RedirectStandardOutput = True})
+            p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+        End Using
+        Return strZip
     End Function
 End Module
