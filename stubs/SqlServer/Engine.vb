@@ -97,6 +97,11 @@ Class SqlParser
         Return Name().Last()
     End Function
 
+    ''' <summary>The object of a dotted name given as text, such as N'.[PdvCta]'.</summary>
+    Shared Function ObjectName(ByVal strName As String) As String
+        Return New SqlParser(strName).Obj()
+    End Function
+
     Private Sub SkipParens()
         Expect("(")
         Dim intDepth As Integer = 1
@@ -491,7 +496,7 @@ Class Ctx
                 dt.Columns.Add("name", GetType(String)).ExtendedProperties("SqlType") = "nvarchar(128)"
                 dt.Columns.Add("tds_collation", GetType(Byte())).ExtendedProperties("SqlType") = "varbinary(5)"
                 dt.Columns.Add("collation_name", GetType(String)).ExtendedProperties("SqlType") = "nvarchar(128)"
-                For Each col As DataColumn In Table(CStr(args(0))).Columns
+                For Each col As DataColumn In Table(SqlParser.ObjectName(CStr(args(0)))).Columns
                     Dim bolText As Boolean = col.DataType Is GetType(String)
                     dt.Rows.Add(col.Ordinal + 1, col.ColumnName, If(bolText, CObj(New Byte() {&H9, &H4, &HD0, &H0, &H34}), DBNull.Value),
                                 If(bolText, CObj(SqlType.CollationName), DBNull.Value))

@@ -45,7 +45,7 @@ Module Store
         Dim db As Db = Find(strName)
         For Each dt As DataTable In db.Data.Tables
             Dim col As DataColumn = IdentityColumn(dt)
-            If col IsNot Nothing Then col.ExtendedProperties("IdentCurrent") = CStr(CurrentIdentity(col))
+            If col IsNot Nothing Then col.ExtendedProperties("IdentCurrent") = If(CurrentIdentity(col), "").ToString()
         Next
         db.Data.WriteXml(db.Files(0), XmlWriteMode.WriteSchema)
         Databases.Remove(strName)

@@ -259,6 +259,8 @@ Class TdsReader
         Else
             intLen = B()
             If intLen = 0 Then Return DBNull.Value
+            ' Mono's SqlClient writes a decimal as a sign and four words, whatever length it names.
+            If intType = &H6A OrElse intType = &H6C Then intLen = 17
         End If
         Dim intStart As Integer = Pos
         Pos += intLen

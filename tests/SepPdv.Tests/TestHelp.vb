@@ -88,13 +88,39 @@ Module TestHelp
 
     ''' <summary>Zips a sample sale of stubs/SqlServer/samples as the backup C:/SierraBDBak/Pdv/2026/BK(day).zip.</summary>
     Function ZipSample(ByVal strDay As String, Optional ByVal strAs As String = Nothing) As String
-        Dim strZip As String = Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK" & If(strAs, strDay) & ".zip")
-        Dim strSrc As String = Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay)
+        Return Zip(Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK" & If(strAs, strDay) & ".zip"), Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay))
+    End Function
+
+    ''' <summary>Zips what a folder holds, with 7za.</summary>
+    Function Zip(ByVal strZip As String, ByVal strSrc As String) As String
         Using p As Process = Process.Start(New ProcessStartInfo("7za", "a -tzip """ & strZip & """ """ & strSrc & "/*""") With
                                            {.UseShellExecute = False, .RedirectStandardOutput = True})
             p.StandardOutput.ReadToEnd()
             p.WaitForExit()
         End Using
         Return strZip
+    End Function
+    ''' <summary>The tables of a sample sale, read from its data file.</summary>
+    Function Sample(ByVal strDay As String) As DataSet
+        Dim ds As New DataSet
+        ds.ReadXml(Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay, "bdpdv", "BDPdv" & strDay & "_Data.MDF"), XmlReadMode.ReadSchema)
+        Return ds
+    End Function
+
+    ''' <summary>The tables of the data file inside a backup zip, extracted with 7za.</summary>
+    Function ReadZip(ByVal strZip As String) As DataSet
+        Dim strDir As String = Path.Combine(Path.GetTempPath(), "SepPdvZip_" & Guid.NewGuid().ToString("N"))
+        Using p As Process = Process.Start(New ProcessStartInfo("7za", "x -y """ & strZip & """ -o""" & strDir & """") With
+                                           {.UseShellExecute = False, .RedirectStandardOutput = True})
+            p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+        End Using
+        Dim ds As New DataSet
+        ds.ReadXml(Directory.GetFiles(Path.Combine(strDir, "bdpdv"), "*_Data.MDF").Single(), XmlReadMode.ReadSchema)
+        Return ds
+    End Function
+
+    Function Column(Of T)(ByVal dt As DataTable, ByVal strColumn As String) As List(Of T)
+        Return dt.Rows.Cast(Of DataRow)().Select(Function(r) CType(r(strColumn), T)).ToList()
     End Function
 End Module

@@ -1,0 +1,61 @@
+Public Class ErrorTests
+    <Fact>
+    Sub BackupWithoutDataFilesEndsInError()
+        NewWorkDir()
+        Dim strSrc As String = Path.GetFullPath("vacio/bdpdv")
+        Directory.CreateDirectory(strSrc)
+        File.WriteAllText(strSrc & "/leeme.txt", "sin datos")
+        Using frm As New FrmMain
+            frm.Show()
+            frm.TxbSQLSvr.Text = Server()
+            Dim strZip As String = Zip(Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK20261203.zip"), Path.GetFullPath("vacio"))
+            Dim seen As New List(Of String)
+            Using tmr As Timer = AnswerDialogs(New Queue(Of String)({strZip}), seen, frm)
+                frm.BtnOpenOrder.PerformClick()
+                Assert.True(WaitFor(Function() frm.LblMsg.Text = "Error en proceso."))
+            End Using
+            Assert.NotEmpty(seen)
+            Assert.Contains("tmpBD/BDPdv20261203_SepPdv/bdpdv/BDPdv20261203_Data.MDF No Encontrado!!", File.ReadAllText(mPathRootBin & "ErrLog.txt"))
+            Assert.False(frm.BtnSep.Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub DropAndDetachOfAMissingDatabase()
+        NewWorkDir()
+        Using frm As New FrmMain
+            frm.Show()
+            mStrSQLPdvSvr = Server() : mStrSQLPdvUsr = "sa" : mStrSQLPdvPas = "x"
+            Assert.True(frm.SQLCmdDrop("BDPdvNinguna"))
+            Assert.False(frm.SQLCmdDetach("BDPdvNinguna"))
+        End Using
+    End Sub
+
+    ''' <summary>A table with a column the database lacks is not copied, and the table stays truncated.</summary>
+    <Fact>
+    Sub BulkCopyOfAnUnfitTableLeavesItEmpty()
+        NewWorkDir()
+        Using frm As New FrmJuntar
+            frm.Show()
+            mStrSQLPdvSvr = Server() : mStrSQLPdvUsr = "sa" : mStrSQLPdvPas = "x"
+            Dim strBd As String = mPathRootBin & "tmpBD/BDPdv20261201/bdpdv/"
+            Directory.CreateDirectory(strBd)
+            For Each strFile As String In Directory.GetFiles(Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK20261201", "bdpdv"))
+                File.Copy(strFile, strBd & Path.GetFileName(strFile))
+            Next
+            Assert.True(frm.SQLCmdAttach("BDPdv20261201"))
+            Dim dt As DataTable = Sample("20261201").Tables("PdvPag").Copy()
+            dt.Columns.Add("PdvPag_Extra", GetType(Integer))
+            Dim seen As New List(Of String)
+            Using tmr As Timer = CloseOthers(seen, frm)
+                Assert.False(frm.BulkDbToSQL(dt, "BDPdv20261201"))
+            End Using
+            Assert.NotEmpty(seen)
+            Assert.True(frm.SQLCmdDetach("BDPdv20261201"))
+            Dim ds As New DataSet
+            ds.ReadXml(strBd & "BDPdv20261201_Data.MDF", XmlReadMode.ReadSchema)
+            Assert.Equal(0, ds.Tables("PdvPag").Rows.Count)
+            Assert.Equal(10, ds.Tables("PdvCta").Rows.Count)
+        End Using
+    End Sub
+End Class
