@@ -83,7 +83,7 @@ Public Class FrmJuntar
         ' The dialog opens in the current year's backup folder.
         strFile = DateTime.Now.ToString("yyyy")
         Dim fichero As New System.Windows.Forms.OpenFileDialog With {
-                .InitialDirectory = "C:/SierraBDBak/Pdv/" & strFile,
+                .InitialDirectory = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strFile),
                 .FileName = "",
                 .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
 
@@ -109,7 +109,7 @@ Public Class FrmJuntar
         Dim strFile As String
         strFile = DateTime.Now.ToString("yyyy")
         Dim fichero As New System.Windows.Forms.OpenFileDialog With {
-                .InitialDirectory = "C:/SierraBDBak/Pdv/" & strFile,
+                .InitialDirectory = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strFile),
                 .FileName = "",
                 .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
 

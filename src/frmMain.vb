@@ -83,7 +83,7 @@ Public Class FrmMain
         Else
             Dim strYYYY As String = Date.Now.ToString("yyyy")
             ' Opens in the current year's backup folder and lists BK*.zip files first.
-            Dim dlgOpen As New OpenFileDialog With {.InitialDirectory = "C:/SierraBDBak/Pdv/" & strYYYY, .FileName = "", .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
+            Dim dlgOpen As New OpenFileDialog With {.InitialDirectory = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strYYYY), .FileName = "", .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
             If dlgOpen.ShowDialog() = DialogResult.OK Then
                 strBKFilePath = dlgOpen.FileName
                 LeerVenta()

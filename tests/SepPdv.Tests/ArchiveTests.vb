@@ -1,3 +1,4 @@
+<Collection("Forms")>
 Public Class ArchiveTests
     <Fact>
     Sub ZipAndUnzipThroughTheRunner()

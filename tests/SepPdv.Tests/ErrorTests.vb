@@ -1,3 +1,4 @@
+<Collection("Forms")>
 Public Class ErrorTests
     <Fact>
     Sub BackupWithoutDataFilesEndsInError()
@@ -8,7 +9,7 @@ Public Class ErrorTests
         Using frm As New FrmMain
             frm.Show()
             frm.TxbSQLSvr.Text = Server()
-            Dim strZip As String = Zip(Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK20261203.zip"), Path.GetFullPath("vacio"))
+            Dim strZip As String = Zip(Backup("BK20261203.zip"), Path.GetFullPath("vacio"))
             Dim seen As New List(Of String)
             Using tmr As Timer = AnswerDialogs(New Queue(Of String)({strZip}), seen, frm)
                 frm.BtnOpenOrder.PerformClick()

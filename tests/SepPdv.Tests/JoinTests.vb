@@ -1,3 +1,4 @@
+<Collection("Forms")>
 Public Class JoinTests
     ''' <summary>The join window on the stand-in server with both samples read, as Leer Venta 1 and 2 do.</summary>
     Private Function ReadBoth() As FrmJuntar
@@ -105,7 +106,7 @@ Public Class JoinTests
     <Fact>
     Sub GrabarSavesTheJoinedSale()
         Using frm As FrmJuntar = ReadBoth()
-            Dim strOld As String = ZipSample("20261202", "20261206")
+            Dim strOld As String = ZipSample("20261202", Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK20261206.zip"))
             frm.DGVVenta_1.Rows(4).Selected = True
             PressKey(frm, Keys.D)
             frm.DGVVenta_2.Rows(0).Selected = True
@@ -126,7 +127,7 @@ Public Class JoinTests
                          CDec(ds.Tables("PdvCta").Compute("Sum(PdvCta_Sub)", "")))
             Assert.Equal(#12/6/2026#, ds.Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
             Assert.Equal(Enumerable.Range(0, 16), Column(Of Integer)(Grid(frm.DGVVenta_1), "PdvCta_Con"))
-            Assert.Equal(#12/2/2026#, ReadZip(Path.GetFullPath("C:/SierraBDBak/Pdv/2026/Original/BK20261201.zip")).Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
+            Assert.Equal(#12/2/2026#, ReadZip(Backup("Original/BK20261201.zip")).Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
         End Using
     End Sub
 

@@ -1,3 +1,4 @@
+<Collection("Forms")>
 Public Class SaleTests
     ''' <summary>Opens FrmMain on the stand-in server and reads a backup through Leer Venta.</summary>
     Private Function ReadSale(ByVal strZip As String, ByVal seen As List(Of String)) As FrmMain
@@ -60,7 +61,7 @@ Public Class SaleTests
     <Fact>
     Sub GrabarVentaSavesTheRangeAsAnotherDay()
         NewWorkDir()
-        Dim strOld As String = ZipSample("20261202", "20261205")
+        Dim strOld As String = ZipSample("20261202", Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK20261205.zip"))
         Using frm As FrmMain = ReadSale(ZipSample("20261201"), New List(Of String))
             frm.TxbInicial.Text = "3"
             frm.TxbFinal.Text = "7"
@@ -78,7 +79,7 @@ Public Class SaleTests
         Assert.Equal(Sample("20261201").Tables("PdvPag").Select("PdvPag_Ptr >= 3 AND PdvPag_Ptr <= 7").Length, ds.Tables("PdvPag").Rows.Count)
         Assert.All(Column(Of Integer)(ds.Tables("PdvPag"), "PdvPag_Ptr"), Sub(p) Assert.InRange(p, 3, 7))
         Assert.Equal(#12/5/2026#, ds.Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
-        Assert.Equal("20261202", ReadZip(Path.GetFullPath("C:/SierraBDBak/Pdv/2026/Original/BK20261201.zip")).Tables("PdvPrm").Rows(0).Field(Of Date)("PdvPrm_FecVta").ToString("yyyyMMdd"))
+        Assert.Equal("20261202", ReadZip(Backup("Original/BK20261201.zip")).Tables("PdvPrm").Rows(0).Field(Of Date)("PdvPrm_FecVta").ToString("yyyyMMdd"))
     End Sub
 
     <Fact>
@@ -97,6 +98,6 @@ Public Class SaleTests
             Dim strCol As String = strTable & "_Fec"
             Assert.Equal(Column(Of Date)(org.Tables(strTable), strCol).Select(Function(d) #12/10/2026#.Add(d.TimeOfDay)), Column(Of Date)(ds.Tables(strTable), strCol))
         Next
-        Assert.True(File.Exists(Path.GetFullPath("C:/SierraBDBak/Pdv/2026/Original/BK20261201.zip")))
+        Assert.True(File.Exists(Backup("Original/BK20261201.zip")))
     End Sub
 End Class

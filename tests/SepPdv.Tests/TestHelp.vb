@@ -1,5 +1,3 @@
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' Shared steps of the tests: a fresh working folder, a message loop that runs until a condition
 ''' holds, and a timer that closes the dialogs a step opens.
@@ -40,7 +38,7 @@ Module TestHelp
                                      If keep.Contains(frm) Then Continue For
                                      If frm.Text = "Open" AndAlso files.Count > 0 Then
                                          Dim ctls As List(Of Control) = frm.Controls.Cast(Of Control)().ToList()
-                                         ctls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = files.Dequeue()
+                                         ctls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = Path.GetFileName(files.Dequeue())
                                          ctls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
                                      Else
                                          seen.Add(frm.Text)
@@ -72,7 +70,6 @@ Module TestHelp
                                    {.UseShellExecute = False, .RedirectStandardOutput = True})
         AddHandler srvProcess.OutputDataReceived, Sub(o, e) File.AppendAllText(Path.Combine(Path.GetTempPath(), "SepPdvSqlServer.log"), e.Data & vbLf)
         srvProcess.BeginOutputReadLine()
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() srvProcess.Kill()
         Assert.True(WaitFor(Function()
                                 Try
                                     Using tcp As New Net.Sockets.TcpClient("127.0.0.1", intPort)
@@ -86,9 +83,18 @@ Module TestHelp
         Return strServer
     End Function
 
-    ''' <summary>Zips a sample sale of stubs/SqlServer/samples as the backup C:/SierraBDBak/Pdv/2026/BK(day).zip.</summary>
-    Function ZipSample(ByVal strDay As String, Optional ByVal strAs As String = Nothing) As String
-        Return Zip(Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK" & If(strAs, strDay) & ".zip"), Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay))
+    Sub StopServer()
+        If srvProcess IsNot Nothing AndAlso Not srvProcess.HasExited Then srvProcess.Kill()
+    End Sub
+
+    ''' <summary>A file in this year's backup folder, where the file dialogs open.</summary>
+    Function Backup(ByVal strName As String) As String
+        Return Path.GetFullPath("C:/SierraBDBak/Pdv/" & Date.Now.Year & "/" & strName)
+    End Function
+
+    ''' <summary>Zips a sample sale of stubs/SqlServer/samples, by default as the backup BK(day).zip of this year.</summary>
+    Function ZipSample(ByVal strDay As String, Optional ByVal strZip As String = Nothing) As String
+        Return Zip(If(strZip, Backup("BK" & strDay & ".zip")), Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay))
     End Function
 
     ''' <summary>Zips what a folder holds, with 7za.</summary>
@@ -124,3 +130,19 @@ Module TestHelp
         Return dt.Rows.Cast(Of DataRow)().Select(Function(r) CType(r(strColumn), T)).ToList()
     End Function
 End Module
+
+''' <summary>
+''' Every test class is in this one collection: they run one at a time, and the stand-in server
+''' stops after the last.
+''' </summary>
+<CollectionDefinition("Forms")>
+Public Class FormsCollection
+    Implements ICollectionFixture(Of ServerStopper)
+End Class
+
+Public Class ServerStopper
+    Implements IDisposable
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopServer()
+    End Sub
+End Class
