@@ -247,19 +247,15 @@ Class SqlParser
     End Function
 
     Private Function Expr() As Func(Of Ctx, Object)
-        Dim a As Func(Of Ctx, Object) = AndExpr()
-        While Accept("OR")
-            Dim l As Func(Of Ctx, Object) = a, r As Func(Of Ctx, Object) = AndExpr()
-            a = Function(c) Truthy(l(c)) OrElse Truthy(r(c))
-        End While
-        Return a
+        Return Logical("OR", Function() Logical("AND", AddressOf NotExpr))
     End Function
 
-    Private Function AndExpr() As Func(Of Ctx, Object)
-        Dim a As Func(Of Ctx, Object) = NotExpr()
-        While Accept("AND")
-            Dim l As Func(Of Ctx, Object) = a, r As Func(Of Ctx, Object) = NotExpr()
-            a = Function(c) Truthy(l(c)) AndAlso Truthy(r(c))
+    ''' <summary>Operands joined by OR, or by AND.</summary>
+    Private Function Logical(ByVal strOp As String, ByVal operand As Func(Of Func(Of Ctx, Object))) As Func(Of Ctx, Object)
+        Dim a As Func(Of Ctx, Object) = operand()
+        While Accept(strOp)
+            Dim l As Func(Of Ctx, Object) = a, r As Func(Of Ctx, Object) = operand()
+            a = Function(c) If(strOp = "OR", Truthy(l(c)) OrElse Truthy(r(c)), Truthy(l(c)) AndAlso Truthy(r(c)))
         End While
         Return a
     End Function

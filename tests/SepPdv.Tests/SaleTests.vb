@@ -41,6 +41,7 @@ Public Class SaleTests
             Assert.Equal({"1", "10", "10"}, {frm.TxbInicial.Text, frm.TxbFinal.Text, frm.TxbTotalReg.Text})
             Assert.True(frm.BtnSep.Enabled AndAlso frm.DTP1.Enabled AndAlso frm.BtnModDate.Enabled)
             Assert.False(Directory.Exists(mPathRootBin & "tmpBD"))
+            Assert.False(frm.SQLCmdDetach("BDPdv20261201_SepPdv"))
         End Using
     End Sub
 
