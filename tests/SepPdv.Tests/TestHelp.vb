@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Shared steps of the tests: a fresh working folder, a message loop that runs until a condition
-''' holds, and a timer that closes the dialogs a step opens.
+''' holds, timers that answer the dialogs a step opens, the SQL Server stand-in and the samples.
 ''' </summary>
 Module TestHelp
     ''' <summary>
@@ -23,14 +23,15 @@ Module TestHelp
         Return True
     End Function
 
-    ''' <summary>
-    ''' While it runs, answers each file dialog with the next of files, as a user typing the name
-    ''' and clicking Open, and closes every other form not in keep, recording its title.
-    ''' </summary>
+    ''' <summary>While it runs, closes every form not in keep (message boxes), recording its title.</summary>
     Function CloseOthers(ByVal seen As List(Of String), ByVal ParamArray keep() As Form) As Timer
         Return AnswerDialogs(New Queue(Of String), seen, keep)
     End Function
 
+    ''' <summary>
+    ''' As CloseOthers, but answers each file dialog with the next of files, as a user typing its
+    ''' name in the folder the dialog opens and clicking Open.
+    ''' </summary>
     Function AnswerDialogs(ByVal files As Queue(Of String), ByVal seen As List(Of String), ByVal ParamArray keep() As Form) As Timer
         Dim tmr As New Timer With {.Interval = 200}
         AddHandler tmr.Tick, Sub()
