@@ -494,7 +494,7 @@ Class Ctx
                 dt.Columns.Add("collation_name", GetType(String)).ExtendedProperties("SqlType") = "nvarchar(128)"
                 For Each col As DataColumn In Table(SqlParser.ObjectName(CStr(args(0)))).Columns
                     Dim bolText As Boolean = col.DataType Is GetType(String)
-                    dt.Rows.Add(col.Ordinal + 1, col.ColumnName, If(bolText, CObj(New Byte() {&H9, &H4, &HD0, &H0, &H34}), DBNull.Value),
+                    dt.Rows.Add(col.Ordinal + 1, col.ColumnName, If(bolText, CObj(SqlType.Collation), DBNull.Value),
                                 If(bolText, CObj(SqlType.CollationName), DBNull.Value))
                 Next
                 SendResult(dt)

@@ -7,15 +7,17 @@
 ''' </summary>
 Class SqlType
     Public Kind As String
+    ''' <summary>The TDS type byte, for a type read from the client.</summary>
+    Public Code As Integer
     Public Length As Integer
     Public Precision As Integer = 18
     Public Scale As Integer
     ''' <summary>A NOT NULL int, bit or datetime goes as the fixed-length type, as SQL Server sends it.</summary>
     Public Nullable As Boolean = True
 
-    Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
+    Public Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}
     Public Const CollationName As String = "SQL_Latin1_General_CP1_CI_AS"
-    Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
+    Public Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
 
     Shared Function Parse(ByVal strType As String) As SqlType
         Dim parts As String() = strType.ToLowerInvariant().Split({"("c, ","c, ")"c}, StringSplitOptions.RemoveEmptyEntries)
@@ -43,17 +45,6 @@ Class SqlType
         Dim t As SqlType = Parse(strType)
         t.Nullable = col.AllowDBNull
         Return t
-    End Function
-
-    Function ClrType() As Type
-        Select Case Kind
-            Case "int" : Return GetType(Integer)
-            Case "decimal" : Return GetType(Decimal)
-            Case "datetime" : Return GetType(Date)
-            Case "bit" : Return GetType(Boolean)
-            Case "varbinary" : Return GetType(Byte())
-        End Select
-        Return GetType(String)
     End Function
 
     ''' <summary>Bytes of a decimal value on the wire, sign byte included.</summary>
@@ -230,10 +221,10 @@ Class TdsReader
         Pos += intTotal - 4
     End Sub
 
-    ''' <summary>A TYPE_INFO; Kind holds the token byte's type and Length the size it gives.</summary>
+    ''' <summary>A TYPE_INFO: the type byte, and the length it gives (negative for a fixed length).</summary>
     Function TypeInfo() As SqlType
-        Dim t As New SqlType With {.Kind = "b" & B()}
-        Select Case CInt(t.Kind.Substring(1))
+        Dim t As New SqlType With {.Code = B()}
+        Select Case t.Code
             Case &H26, &H68, &H6D, &H6E, &H6F : t.Length = B()
             Case &H6A, &H6C : t.Length = B() : t.Precision = B() : t.Scale = B()
             Case &HE7, &HA7, &HAF, &HEF : t.Length = U16() : Pos += 5
@@ -242,13 +233,13 @@ Class TdsReader
             Case &H34 : t.Length = -2
             Case &H38 : t.Length = -4
             Case &H3D, &H3E, &H7F : t.Length = -8
-            Case Else : Throw New InvalidDataException("Tipo TDS no soportado " & t.Kind)
+            Case Else : Throw New InvalidDataException("Tipo TDS no soportado " & t.Code)
         End Select
         Return t
     End Function
 
     Function Value(ByVal t As SqlType) As Object
-        Dim intType As Integer = CInt(t.Kind.Substring(1))
+        Dim intType As Integer = t.Code
         Dim intLen As Integer
         If t.Length < 0 Then
             intLen = -t.Length
@@ -284,7 +275,7 @@ Class TdsReader
                 Next
                 Return New Decimal(bits(0), bits(1), bits(2), Data(intStart) = 0, CByte(t.Scale))
             Case &HE7, &HEF : Return Encoding.Unicode.GetString(Data, intStart, intLen)
-            Case &HA7, &HAF : Return Encoding.GetEncoding(1252).GetString(Data, intStart, intLen)
+            Case &HA7, &HAF : Return SqlType.Ansi.GetString(Data, intStart, intLen)
         End Select
         Return Data.Skip(intStart).Take(intLen).ToArray()
     End Function
@@ -300,7 +291,7 @@ Class TdsReader
             ms.Write(Bytes(intChunk), 0, intChunk)
         Loop
         If intType = &HE7 Then Return Encoding.Unicode.GetString(ms.ToArray())
-        If intType = &HA7 Then Return Encoding.GetEncoding(1252).GetString(ms.ToArray())
+        If intType = &HA7 Then Return SqlType.Ansi.GetString(ms.ToArray())
         Return ms.ToArray()
     End Function
 End Class

@@ -131,7 +131,7 @@ Class TdsSession
         End SyncLock
         strLoginDb = strDb : Database = strDb
         Out.EnvChange(1, strDb, "master")
-        Out.EnvChangeBytes(7, {&H9, &H4, &HD0, &H0, &H34}, {})
+        Out.EnvChangeBytes(7, SqlType.Collation, {})
         Out.EnvChange(2, "us_english", "")
         If intSize > 0 Then Out.EnvChange(4, CStr(intSize), CStr(intPacketSize))
         Out.Token(&HAD, Sub(w)
