@@ -100,13 +100,17 @@ Module TestHelp
 
     ''' <summary>Zips what a folder holds, with 7za.</summary>
     Function Zip(ByVal strZip As String, ByVal strSrc As String) As String
-        Using p As Process = Process.Start(New ProcessStartInfo("7za", "a -tzip """ & strZip & """ """ & strSrc & "/*""") With
-                                           {.UseShellExecute = False, .RedirectStandardOutput = True})
+        SevenZip("a -tzip """ & strZip & """ """ & strSrc & "/*""")
+        Return strZip
+    End Function
+
+    Private Sub SevenZip(ByVal strArgs As String)
+        Using p As Process = Process.Start(New ProcessStartInfo("7za", strArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             p.StandardOutput.ReadToEnd()
             p.WaitForExit()
         End Using
-        Return strZip
-    End Function
+    End Sub
+
     ''' <summary>The tables of a sample sale, read from its data file.</summary>
     Function Sample(ByVal strDay As String) As DataSet
         Dim ds As New DataSet
@@ -117,11 +121,7 @@ Module TestHelp
     ''' <summary>The tables of the data file inside a backup zip, extracted with 7za.</summary>
     Function ReadZip(ByVal strZip As String) As DataSet
         Dim strDir As String = Path.Combine(Path.GetTempPath(), "SepPdvZip_" & Guid.NewGuid().ToString("N"))
-        Using p As Process = Process.Start(New ProcessStartInfo("7za", "x -y """ & strZip & """ -o""" & strDir & """") With
-                                           {.UseShellExecute = False, .RedirectStandardOutput = True})
-            p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-        End Using
+        SevenZip("x -y """ & strZip & """ -o""" & strDir & """")
         Dim ds As New DataSet
         ds.ReadXml(Directory.GetFiles(Path.Combine(strDir, "bdpdv"), "*_Data.MDF").Single(), XmlReadMode.ReadSchema)
         Return ds
