@@ -480,6 +480,7 @@ Public Class FrmJuntar
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            ReadSQLDb = False
         End Try
     End Function
 
@@ -1144,6 +1145,8 @@ SELECT 0"
 
             RefreshLabels(1)
             BtnSave.Enabled = True
+            ' Sale 2 keeps its rows, so joining again would import them twice.
+            BtnJoin.Enabled = False
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try
@@ -1266,7 +1269,8 @@ SELECT 0"
             mExitCode = zip7.ExitCode
             zip7.Close()
 
-            _7zUn7z = True
+            ' As in _7z7z, exit code 0 or 1 (a warning) is success; a higher code fails.
+            _7zUn7z = (mExitCode = 0 Or mExitCode = 1)
 
         Catch ex As Exception
             WriteErrLog("Error Zip: " & ex.Message)
@@ -1794,10 +1798,13 @@ SELECT 0"
         strFolderBK &= "/Original"
         Dim strHoraOrg As String = File.GetLastWriteTime(strBKFilePath).ToString("yyyyMMdd_HHmmss")
         strHoraOrg = DateTime.Now.ToString("yyyyMMdd_HHmmss")
-        strFileNameBk = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
-        strFileNameBk_T = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strHoraOrg & Path.GetExtension(strBKFilePath)
+        ' A zip already at the new date's name is kept in Original under that name.
+        strFileNameBk = strFolderBK & "/BK" & DTP1.Value.ToString("yyyyMMdd") & Path.GetExtension(strBKFilePath)
+        strFileNameBk_T = strFolderBK & "/BK" & DTP1.Value.ToString("yyyyMMdd") & "_" & strHoraOrg & Path.GetExtension(strBKFilePath)
         dtFecVtaNew = DTP1.Value
-        strDBNameNew = "BDPdv" & dtFecVtaNew.ToString("yyyyMMdd")
+        ' As in CargaVenta, the "_SepPdv" suffix keeps the working database apart from a database
+        ' of that date the server already holds.
+        strDBNameNew = "BDPdv" & dtFecVtaNew.ToString("yyyyMMdd") & "_SepPdv"
         Dim strYear = dtFecVtaNew.ToString("yyyy")
         ' The new backup goes to the year folder of the chosen date, named BK plus the date as
         ' yyyyMMdd. The database name uses the same yyyyMMdd, so the zip and its files agree.
@@ -1824,9 +1831,9 @@ SELECT 0"
             strMsg = "Separando BD anterior."
             BGWGrabar.ReportProgress(100)
 
-            ' Any database already attached under the target name is detached first, so its files
-            ' are released before extraction overwrites them. A result of False, meaning no such
-            ' database, is not an error here.
+            ' A working database left under this name by an earlier run is detached first, so its
+            ' files are released before extraction overwrites them. A result of False, meaning no
+            ' such database, is not an error here.
             SQLCmdDetach(strDBNameNew)
 
             intBar = 12
@@ -1843,7 +1850,7 @@ SELECT 0"
                 stNewFile = Path.GetFileNameWithoutExtension(strBKFilePath)
                 stNewFile = stNewFile.Replace("BK", "")
                 stNewFile = "BDPdv" & stNewFile
-                If RenameDBFiles(stNewFile, strDBNameNew, mPathRootBin & "tmpBD/" & strDBNameNew) Then
+                If RenameDBFiles(stNewFile, strDBNameNew.Replace("_SepPdv", ""), mPathRootBin & "tmpBD/" & strDBNameNew) Then
                     intBar = 36
                     strMsg = "Adjuntando BD."
                     BGWGrabar.ReportProgress(100)

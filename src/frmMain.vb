@@ -187,7 +187,7 @@ Public Class FrmMain
 
     ''' <summary>
     ''' Loads PdvCta, ordered by PdvCta_Con, and the sale date from PdvPrm out of the given
-    ''' database. It always returns True; errors only show a message.
+    ''' database. A failed read shows a message and returns False.
     ''' </summary>
     Public Function ReadSQLDb(ByVal strDBName As String) As Boolean
         Dim bolRes As Boolean = True
@@ -253,6 +253,7 @@ Public Class FrmMain
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            bolRes = False
         End Try
         Return bolRes
     End Function
@@ -725,6 +726,8 @@ Public Class FrmMain
         ' gives zero or less.
         intRecs = intFinal - intInicial + 1
         TxbTotalReg.Text = intRecs
+        ' Save cuts by these bounds, so a changed range waits for another split.
+        BtnSave.Enabled = False
     End Sub
 
     Private Sub TxbInicial_TextChanged(sender As Object, e As EventArgs) Handles TxbInicial.TextChanged
@@ -736,6 +739,7 @@ Public Class FrmMain
         End If
         intRecs = intFinal - intInicial + 1
         TxbTotalReg.Text = intRecs
+        BtnSave.Enabled = False
     End Sub
 
     Private Sub BtnSep_Click(sender As Object, e As EventArgs) Handles BtnSep.Click
@@ -803,9 +807,8 @@ Public Class FrmMain
 
             p.Close()
 
-            ' True whenever the process started. The exit code is only kept in mExitCode, so a
-            ' failed extract shows up later as a missing MDF in SQLCmdAttach.
-            Return True
+            ' As in _7z7z, exit code 0 or 1 (a warning) is success; a higher code fails.
+            Return mExitCode = 0 Or mExitCode = 1
 
         Catch ex As Exception
             WriteErrLog("Error Zip: " & ex.Message)
@@ -854,15 +857,17 @@ Public Class FrmMain
         Dim strOrgDate As String = File.GetLastWriteTime(strBKFilePath).ToString("yyyyMMdd_HHmmss")
         strOrgDate = Date.Now.ToString("yyyyMMdd_HHmmss")
         ' Backups go to an "Original" folder beside the opened file. strFileNameBk keeps the
-        ' opened name. strFileNameBk_T adds the current time, e.g. name_yyyyMMdd_HHmmss.zip, and
-        ' is used when strFileNameBk already exists, so no backup is overwritten.
-        strFileNameBk = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & Path.GetExtension(strBKFilePath)
-        strFileNameBk_T = strFolderBK & "/" & Path.GetFileNameWithoutExtension(strBKFilePath) & "_" & strOrgDate & Path.GetExtension(strBKFilePath)
+        ' name of the zip being replaced, BK plus the chosen date. strFileNameBk_T adds the
+        ' current time, e.g. name_yyyyMMdd_HHmmss.zip, and is used when strFileNameBk already
+        ' exists, so no backup is overwritten.
+        strFileNameBk = strFolderBK & "/BK" & DTP1.Value.ToString("yyyyMMdd") & Path.GetExtension(strBKFilePath)
+        strFileNameBk_T = strFolderBK & "/BK" & DTP1.Value.ToString("yyyyMMdd") & "_" & strOrgDate & Path.GetExtension(strBKFilePath)
 
         dtFecVtaNew = DTP1.Value
         ' The new database and zip are named after the chosen date, and the zip goes into that
-        ' date's year folder.
-        strDBNameNew = "BDPdv" & dtFecVtaNew.ToString("yyyyMMdd")
+        ' date's year folder. As in CargaVenta, the "_SepPdv" suffix keeps the working database
+        ' apart from a database of that date the server already holds.
+        strDBNameNew = "BDPdv" & dtFecVtaNew.ToString("yyyyMMdd") & "_SepPdv"
         Dim strYYYY As String = dtFecVtaNew.ToString("yyyy")
         strNewZipName = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strYYYY & "/BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip")
 
@@ -901,8 +906,8 @@ Public Class FrmMain
         Try
             intBar = 0 : strMsg = "Separando BD anterior."
             BGWGrabar.ReportProgress(100)
-            ' The result is ignored; this only clears a database left with the target name so the
-            ' attach below can use that name.
+            ' The result is ignored; this only clears a working database left by an earlier run so
+            ' the attach below can use that name.
             SQLCmdDetach(strDBNameNew)
 
             intBar = 12 : strMsg = "Extrayendo archivos."
@@ -912,12 +917,12 @@ Public Class FrmMain
                 BGWGrabar.ReportProgress(100)
 
                 ' The opened file's name without "BK", prefixed with "BDPdv", is the name the data
-                ' files carry inside the archive. They are renamed to strDBNameNew because
-                ' SQLCmdAttach looks for files named after the database.
+                ' files carry inside the archive. They are renamed to strDBNameNew without its
+                ' suffix, the name SQLCmdAttach looks for.
                 Dim strBKFileDB As String = Path.GetFileNameWithoutExtension(strBKFilePath)
                 strBKFileDB = strBKFileDB.Replace("BK", "")
                 strBKFileDB = "BDPdv" & strBKFileDB
-                If RenameDBFiles(strBKFileDB, strDBNameNew, mPathRootBin & "tmpBD/" & strDBNameNew) Then
+                If RenameDBFiles(strBKFileDB, strDBNameNew.Replace("_SepPdv", ""), mPathRootBin & "tmpBD/" & strDBNameNew) Then
                     intBar = 36 : strMsg = "Adjuntando BD."
                     BGWGrabar.ReportProgress(100)
                     If SQLCmdAttach(strDBNameNew) Then
@@ -944,9 +949,9 @@ Public Class FrmMain
                                     Try
                                         ' An existing zip for the new date is moved out before
                                         ' zipping, because "a" would add to it instead of
-                                        ' replacing it. It is stored in Original under the opened
-                                        ' backup's file name, with a time stamp when that name is
-                                        ' already taken.
+                                        ' replacing it. It is stored in Original under its own
+                                        ' name, with a time stamp when that name is already
+                                        ' taken.
                                         If File.Exists(strNewZipName) Then
                                             If File.Exists(strFileNameBk) Then
                                                 File.Move(strNewZipName, strFileNameBk_T)
@@ -1165,7 +1170,7 @@ Public Class FrmMain
     Private Sub ChangeDate()
 
 
-        If BGWDate.IsBusy Or BGWDate.IsBusy Then
+        If BGWGrabar.IsBusy Or BGWLeer.IsBusy Or BGWDate.IsBusy Then
             Exit Sub
         End If
 
@@ -1189,8 +1194,9 @@ Public Class FrmMain
         dtFecVtaNew = DTP1.Value
         Dim stBKFileDB = Path.GetFileNameWithoutExtension(strBKFilePath)
         stBKFileDB = stBKFileDB.Replace("BK", "")
-        ' Built from the opened file, so this matches the name inside the archive.
-        strDBNameNew = "BDPdv" & stBKFileDB
+        ' Built from the opened file, so without its "_SepPdv" suffix this matches the name inside
+        ' the archive; the suffix keeps it apart from a database the server already holds.
+        strDBNameNew = "BDPdv" & stBKFileDB & "_SepPdv"
 
 
         Dim strYYYY As String = dtFecVtaNew.ToString("yyyy")
@@ -1234,7 +1240,7 @@ Public Class FrmMain
                 Dim strBKFileDB As String = Path.GetFileNameWithoutExtension(strBKFilePath)
                 strBKFileDB = strBKFileDB.Replace("BK", "")
                 strBKFileDB = "BDPdv" & strBKFileDB
-                If RenameDBFiles(strBKFileDB, strDBNameNew, mPathRootBin & "tmpBD/" & strDBNameNew) Then
+                If RenameDBFiles(strBKFileDB, strDBNameNew.Replace("_SepPdv", ""), mPathRootBin & "tmpBD/" & strDBNameNew) Then
                     intBar = 36 : strMsg = "Adjuntando BD."
                     BGWDate.ReportProgress(100)
                     If SQLCmdAttach(strDBNameNew) Then
@@ -1326,6 +1332,12 @@ Public Class FrmMain
         Else
             intBar = 0 : LblMsg.Text = "Error en proceso."
             Pb1.Value = 0
+            ' ChangeDate turned these off; Save waits for another split.
+            BtnSep.Enabled = True
+            BtnModDate.Enabled = True
+            BtnJuntar.Enabled = True
+            DTP1.Enabled = True
+            BtnOpenOrder.Enabled = True
         End If
     End Sub
 
@@ -1339,22 +1351,22 @@ Public Class FrmMain
 
             Using sql As New SqlConnection(strConSrc)
                 sql.Open()
-                ' Each date is moved in three steps (day, then month, then year). Each step adds
+                ' Each date is moved in three steps (month, then year, then day). Each step adds
                 ' the difference between the target part and the stored part, so the time of day
                 ' is kept. Example: a ticket stored on 10 March at 14:25 and moved to 15 June of
-                ' the following year gets +5 days, +3 months and +1 year, and ends on 15 June at
-                ' 14:25. The day step runs inside the stored month, so a target day past that
-                ' month's length carries into the next month. DATEADD by months or years lands on
-                ' the last valid day when the day does not exist in the result.
-                strSQLCmd = vbCrLf & vbCrLf & "UPDATE PdvCta SET PdvCta_Fec = DATEADD(DAY,(@day-DAY(PdvCta_Fec)),PdvCta_Fec);" & vbCrLf &
-                    "UPDATE PdvCta SET PdvCta_Fec = DATEADD(MONTH,(@month-MONTH(PdvCta_Fec)),PdvCta_Fec);" & vbCrLf &
-                    "UPDATE PdvCta SET PdvCta_Fec = DATEADD(YEAR,(@year-YEAR(PdvCta_Fec)),PdvCta_Fec);" & vbCrLf & vbCrLf &
-                    "UPDATE PdvCdx SET PdvCdx_Fec = DATEADD(DAY,(@day-DAY(PdvCdx_Fec)),PdvCdx_Fec);" & vbCrLf &
+                ' the following year gets +3 months, +1 year and +5 days, and ends on 15 June at
+                ' 14:25. DATEADD by months or years lands on the last valid day when the day does
+                ' not exist in the result; the day step runs last, inside the target month, so a
+                ' ticket from a shorter month still reaches the target day.
+                strSQLCmd = vbCrLf & vbCrLf & "UPDATE PdvCta SET PdvCta_Fec = DATEADD(MONTH,(@month-MONTH(PdvCta_Fec)),PdvCta_Fec);" & vbCrLf &
+                    "UPDATE PdvCta SET PdvCta_Fec = DATEADD(YEAR,(@year-YEAR(PdvCta_Fec)),PdvCta_Fec);" & vbCrLf &
+                    "UPDATE PdvCta SET PdvCta_Fec = DATEADD(DAY,(@day-DAY(PdvCta_Fec)),PdvCta_Fec);" & vbCrLf & vbCrLf &
                     "UPDATE PdvCdx SET PdvCdx_Fec = DATEADD(MONTH,(@month-MONTH(PdvCdx_Fec)),PdvCdx_Fec);" & vbCrLf &
-                    "UPDATE PdvCdx SET PdvCdx_Fec = DATEADD(YEAR,(@year-YEAR(PdvCdx_Fec)),PdvCdx_Fec);" & vbCrLf & vbCrLf &
-                    "UPDATE PdvPag SET PdvPag_Fec = DATEADD(DAY,(@day-DAY(PdvPag_Fec)),PdvPag_Fec);" & vbCrLf &
+                    "UPDATE PdvCdx SET PdvCdx_Fec = DATEADD(YEAR,(@year-YEAR(PdvCdx_Fec)),PdvCdx_Fec);" & vbCrLf &
+                    "UPDATE PdvCdx SET PdvCdx_Fec = DATEADD(DAY,(@day-DAY(PdvCdx_Fec)),PdvCdx_Fec);" & vbCrLf & vbCrLf &
                     "UPDATE PdvPag SET PdvPag_Fec = DATEADD(MONTH,(@month-MONTH(PdvPag_Fec)),PdvPag_Fec);" & vbCrLf &
-                    "UPDATE PdvPag SET PdvPag_Fec = DATEADD(YEAR,(@year-YEAR(PdvPag_Fec)),PdvPag_Fec);" & vbCrLf
+                    "UPDATE PdvPag SET PdvPag_Fec = DATEADD(YEAR,(@year-YEAR(PdvPag_Fec)),PdvPag_Fec);" & vbCrLf &
+                    "UPDATE PdvPag SET PdvPag_Fec = DATEADD(DAY,(@day-DAY(PdvPag_Fec)),PdvPag_Fec);" & vbCrLf
 
                 Using cmd = New SqlCommand(strSQLCmd, sql)
                     cmd.Parameters.AddWithValue("@day", DTP1.Value.Day)

@@ -21,6 +21,34 @@ Public Class ErrorTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Leer Venta 1 ends in error for a zip that does not open, though files of an earlier run lie
+    ''' where it extracts, and for a sale whose database lacks a table.
+    ''' </summary>
+    <Fact>
+    Sub JuntarReadFailuresEndInError()
+        NewWorkDir()
+        Using frm As New FrmJuntar
+            frm.Show()
+            frm.TxbSQLSvr.Text = Server()
+            CopySample("20261201", "BDPdv20261203_SepPdv")
+            Directory.CreateDirectory(Backup(""))
+            File.WriteAllText(Backup("BK20261203.zip"), "no es zip")
+            Dim ds As DataSet = Sample("20261201")
+            ds.Tables.Remove("PdvPag")
+            Directory.CreateDirectory("falta/bdpdv")
+            ds.WriteXml("falta/bdpdv/BDPdv20261204_Data.MDF", XmlWriteMode.WriteSchema)
+            File.WriteAllText("falta/bdpdv/BDPdv20261204_Log.LDF", "")
+            For Each strZip As String In {Backup("BK20261203.zip"), Zip(Backup("BK20261204.zip"), Path.GetFullPath("falta"))}
+                Using tmr As Timer = AnswerDialogs(New Queue(Of String)({strZip}), New List(Of String), frm)
+                    frm.BtnOpenOrder1.PerformClick()
+                    Assert.True(WaitFor(Function() frm.LblMsg.Text = "Proceso terminado." OrElse frm.LblMsg.Text = "Error en proceso."))
+                End Using
+                Assert.Equal("Error en proceso.", frm.LblMsg.Text)
+            Next
+        End Using
+    End Sub
+
     <Fact>
     Sub DropAndDetachOfAMissingDatabase()
         NewWorkDir()
@@ -39,11 +67,7 @@ Public Class ErrorTests
         Using frm As New FrmJuntar
             frm.Show()
             mStrSQLPdvSvr = Server() : mStrSQLPdvUsr = "sa" : mStrSQLPdvPas = "x"
-            Dim strBd As String = mPathRootBin & "tmpBD/BDPdv20261201/bdpdv/"
-            Directory.CreateDirectory(strBd)
-            For Each strFile As String In Directory.GetFiles(Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK20261201", "bdpdv"))
-                File.Copy(strFile, strBd & Path.GetFileName(strFile))
-            Next
+            Dim strBd As String = CopySample("20261201", "BDPdv20261201")
             Assert.True(frm.SQLCmdAttach("BDPdv20261201"))
             Dim dt As DataTable = Sample("20261201").Tables("PdvPag").Copy()
             dt.Columns.Add("PdvPag_Extra", GetType(Integer))

@@ -90,6 +90,7 @@ Public Class JoinTests
             frm.DGVVenta_2.Rows(0).Selected = True
             PressKey(frm, Keys.D)
             frm.BtnJoin.PerformClick()
+            frm.BtnJoin.PerformClick()
             CheckJoined(Grid(frm.DGVVenta_1), Field(frm, "PdvCdx_1"), Field(frm, "PdvPag_1"))
             Assert.True(frm.BtnSave.Enabled)
 
@@ -127,7 +128,7 @@ Public Class JoinTests
                          CDec(ds.Tables("PdvCta").Compute("Sum(PdvCta_Sub)", "")))
             Assert.Equal(#12/6/2026#, ds.Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
             Assert.Equal(Enumerable.Range(0, 16), Column(Of Integer)(Grid(frm.DGVVenta_1), "PdvCta_Con"))
-            Assert.Equal(#12/2/2026#, ReadZip(Backup("Original/BK20261201.zip")).Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
+            Assert.Equal(#12/2/2026#, ReadZip(Backup("Original/BK20261206.zip")).Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
         End Using
     End Sub
 

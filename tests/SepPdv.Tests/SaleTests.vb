@@ -64,14 +64,21 @@ Public Class SaleTests
         NewWorkDir()
         Dim strOld As String = ZipSample("20261202", Path.GetFullPath("C:/SierraBDBak/Pdv/2026/BK20261205.zip"))
         Using frm As FrmMain = ReadSale(ZipSample("20261201"), New List(Of String))
+            ' The server already holds a database of the new date; the save leaves it be.
+            CopySample("20261202", "BDPdv20261205")
+            Assert.True(frm.SQLCmdAttach("BDPdv20261205"))
             frm.TxbInicial.Text = "3"
             frm.TxbFinal.Text = "7"
             frm.BtnSep.PerformClick()
             frm.DTP1.Value = #12/5/2026#
             frm.BtnSave.PerformClick()
+            ' Modificar fecha waits while the save runs.
+            frm.BtnModDate.PerformClick()
+            Assert.True(frm.BtnOpenOrder.Enabled)
             WaitDone(frm)
             Assert.Equal("Proceso terminado.", frm.LblMsg.Text)
             Assert.Equal(Enumerable.Range(3, 5), Column(Of Integer)(PdvCta, "PdvCta_Con"))
+            Assert.True(frm.SQLCmdDetach("BDPdv20261205"))
         End Using
         Dim ds As DataSet = ReadZip(strOld)
         Assert.Equal(Enumerable.Range(3, 5), Column(Of Integer)(ds.Tables("PdvCta"), "PdvCta_Con"))
@@ -80,7 +87,7 @@ Public Class SaleTests
         Assert.Equal(Sample("20261201").Tables("PdvPag").Select("PdvPag_Ptr >= 3 AND PdvPag_Ptr <= 7").Length, ds.Tables("PdvPag").Rows.Count)
         Assert.All(Column(Of Integer)(ds.Tables("PdvPag"), "PdvPag_Ptr"), Sub(p) Assert.InRange(p, 3, 7))
         Assert.Equal(#12/5/2026#, ds.Tables("PdvPrm").Rows(0)("PdvPrm_FecVta"))
-        Assert.Equal("20261202", ReadZip(Backup("Original/BK20261201.zip")).Tables("PdvPrm").Rows(0).Field(Of Date)("PdvPrm_FecVta").ToString("yyyyMMdd"))
+        Assert.Equal("20261202", ReadZip(Backup("Original/BK20261205.zip")).Tables("PdvPrm").Rows(0).Field(Of Date)("PdvPrm_FecVta").ToString("yyyyMMdd"))
     End Sub
 
     <Fact>
@@ -88,16 +95,26 @@ Public Class SaleTests
         NewWorkDir()
         Dim strZip As String = ZipSample("20261201")
         Using frm As FrmMain = ReadSale(strZip, New List(Of String))
-            frm.DTP1.Value = #12/10/2026#
+            ' Ticket 2 is from 30 November, a month shorter than the day picked.
+            frm.DTP1.Value = #10/31/2026#
             frm.BtnModDate.PerformClick()
             WaitDone(frm)
             Assert.Equal("Proceso terminado.", frm.LblMsg.Text)
-            Assert.All(Column(Of Date)(PdvCta, "PdvCta_Fec"), Sub(d) Assert.Equal(#12/10/2026#, d.Date))
+            Assert.All(Column(Of Date)(PdvCta, "PdvCta_Fec"), Sub(d) Assert.Equal(#10/31/2026#, d.Date))
+
+            ' A run that fails, here on a server gone away, gives the buttons back.
+            mStrSQLPdvSvr = "127.0.0.1,1"
+            Using tmr As Timer = CloseOthers(New List(Of String), frm)
+                frm.BtnModDate.PerformClick()
+                WaitDone(frm)
+            End Using
+            Assert.Equal("Error en proceso.", frm.LblMsg.Text)
+            Assert.True(frm.BtnOpenOrder.Enabled AndAlso frm.BtnModDate.Enabled AndAlso frm.BtnJuntar.Enabled)
         End Using
         Dim ds As DataSet = ReadZip(strZip), org As DataSet = Sample("20261201")
         For Each strTable As String In {"PdvCta", "PdvCdx", "PdvPag"}
             Dim strCol As String = strTable & "_Fec"
-            Assert.Equal(Column(Of Date)(org.Tables(strTable), strCol).Select(Function(d) #12/10/2026#.Add(d.TimeOfDay)), Column(Of Date)(ds.Tables(strTable), strCol))
+            Assert.Equal(Column(Of Date)(org.Tables(strTable), strCol).Select(Function(d) #10/31/2026#.Add(d.TimeOfDay)), Column(Of Date)(ds.Tables(strTable), strCol))
         Next
         Assert.True(File.Exists(Backup("Original/BK20261201.zip")))
     End Sub

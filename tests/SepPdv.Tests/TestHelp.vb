@@ -111,6 +111,19 @@ Module TestHelp
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Copies a sample sale's data files into tmpBD/(name)/bdpdv under the name SQLCmdAttach looks
+    ''' for there: the database name without "_SepPdv".
+    ''' </summary>
+    Function CopySample(ByVal strDay As String, ByVal strName As String) As String
+        Dim strBd As String = mPathRootBin & "tmpBD/" & strName & "/bdpdv/"
+        Directory.CreateDirectory(strBd)
+        For Each strEnd As String In {"_Data.MDF", "_Log.LDF"}
+            File.Copy(Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay, "bdpdv", "BDPdv" & strDay & strEnd), strBd & strName.Replace("_SepPdv", "") & strEnd)
+        Next
+        Return strBd
+    End Function
+
     ''' <summary>The tables of a sample sale, read from its data file.</summary>
     Function Sample(ByVal strDay As String) As DataSet
         Dim ds As New DataSet
