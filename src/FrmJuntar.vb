@@ -152,7 +152,7 @@ Public Class FrmJuntar
         BGWLeer.RunWorkerAsync(strBKFilePath)
     End Sub
 
-    Private Sub BGWLeer_1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BGWLeer.DoWork
+    Private Sub BGWLeer_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BGWLeer.DoWork
         CargaVenta(CStr(e.Argument))
     End Sub
 
@@ -237,13 +237,13 @@ Public Class FrmJuntar
         End Try
         Return True
     End Function
-    Private Sub BGWLeer_1_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles BGWLeer.ProgressChanged
+    Private Sub BGWLeer_ProgressChanged(sender As Object, e As System.ComponentModel.ProgressChangedEventArgs) Handles BGWLeer.ProgressChanged
         Pb1.Value = intBar
         LblMsg.Text = strMsg
 
     End Sub
 
-    Private Sub BGWLeer_1_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BGWLeer.RunWorkerCompleted
+    Private Sub BGWLeer_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BGWLeer.RunWorkerCompleted
         If bolProc Then
             intBar = 100
             LblMsg.Text = "Proceso terminado."
@@ -969,7 +969,7 @@ SELECT 0"
         End Try
     End Function
 
-    Private Sub BtnSep_Click(sender As Object, e As EventArgs) Handles BtnJoin.Click
+    Private Sub BtnJoin_Click(sender As Object, e As EventArgs) Handles BtnJoin.Click
         JuntarVenta()
     End Sub
 

@@ -457,14 +457,14 @@ Public Class FrmMain
             ' Each resource key becomes a file name by turning "_" into ".". For example, a key
             ' z7za_exe would be written as z7za.exe, the name the archive functions start from
             ' mPathRootBin. Existing files are never overwritten.
-            For Each strEntry As DictionaryEntry In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True)
-                Dim strName As String = strEntry.Key.ToString()
-                strName = strEntry.Key.ToString.Replace("_", ".")
+            For Each resEntry As DictionaryEntry In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True)
+                Dim strName As String = resEntry.Key.ToString()
+                strName = resEntry.Key.ToString.Replace("_", ".")
                 If Not File.Exists(CurDir() & "/" & strName) Then
 
-                    ' strEntry.Value is passed late-bound. A resource that is not a byte array
+                    ' resEntry.Value is passed late-bound. A resource that is not a byte array
                     ' throws, and the outer catch then ends the loop for all remaining entries.
-                    File.WriteAllBytes(CurDir() & "/" & strName, strEntry.Value)
+                    File.WriteAllBytes(CurDir() & "/" & strName, resEntry.Value)
 
                     ' Only files written in this run are listed.
                     mlstResourceFiles.Add(CurDir() & "/" & strName)
