@@ -42,7 +42,6 @@ Public Class FrmJuntar
 
     Private Sub FrmJuntar_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         TxbSQLSvr.Text = Net.Dns.GetHostName & "\SQLEXPRESS,1433"
-        mPathRootBin = CurDir() & "/"
         mPathRootBin = Path.GetFullPath("C:/SepPdv/")
         Directory.CreateDirectory(mPathRootBin)
         strDatFile = mPathRootBin & "/" & Path.GetFileNameWithoutExtension(Application.ExecutablePath) & ".dat"
@@ -371,9 +370,6 @@ Public Class FrmJuntar
         Dim strConx As String = "Server=" & mStrSQLPdvSvr & ";uid=" & mStrSQLPdvUsr & ";pwd=" & mStrSQLPdvPas & ";database=" & strDBName
 
         Try
-
-            dtPdvCta = New DataTable
-
             Using cnx As New SqlClient.SqlConnection(strConx)
                 cnx.Open()
                 strSQL = "SELECT * FROM dbo.PdvCta ORDER BY PdvCta_Con"
@@ -399,13 +395,10 @@ Public Class FrmJuntar
 
 
                 If intVenta = 1 Then
-                    PdvCta_1 = New DataTable
                     PdvCta_1 = dtPdvCta.Copy
                 ElseIf intVenta = 2 Then
-                    PdvCta_2 = New DataTable
                     PdvCta_2 = dtPdvCta.Copy
                 ElseIf intVenta = 3 Then
-                    PdvCta = New DataTable
                     PdvCta = dtPdvCta.Copy
                 End If
 
@@ -420,13 +413,10 @@ Public Class FrmJuntar
 
 
                 If intVenta = 1 Then
-                    PdvCdx_1 = New DataTable
                     PdvCdx_1 = dtPdvCta.Copy
                 ElseIf intVenta = 2 Then
-                    PdvCdx_2 = New DataTable
                     PdvCdx_2 = dtPdvCta.Copy
                 ElseIf intVenta = 3 Then
-                    PdvCdx = New DataTable
                     PdvCdx = dtPdvCta.Copy
                 End If
 
@@ -440,13 +430,10 @@ Public Class FrmJuntar
                 End Using
 
                 If intVenta = 1 Then
-                    PdvPag_1 = New DataTable
                     PdvPag_1 = dtPdvCta.Copy
                 ElseIf intVenta = 2 Then
-                    PdvPag_2 = New DataTable
                     PdvPag_2 = dtPdvCta.Copy
                 ElseIf intVenta = 3 Then
-                    PdvPag = New DataTable
                     PdvPag = dtPdvCta.Copy
                 End If
 
@@ -458,21 +445,14 @@ Public Class FrmJuntar
 
                 If dtPdvCta.Rows.Count > 0 Then
                     Try
-                        Try
-                            ' Only the first PdvPrm row is read. If parsing fails, TryParse leaves
-                            ' DateTime.MinValue, and mStrFechaVta becomes "00010101".
-                            DateTime.TryParse(dtPdvCta.Rows(0)("PdvPrm_FecVta"), mDtFecVta)
+                        ' Only the first PdvPrm row is read. If parsing fails, TryParse leaves
+                        ' DateTime.MinValue, and mStrFechaVta becomes "00010101".
+                        DateTime.TryParse(dtPdvCta.Rows(0)("PdvPrm_FecVta"), mDtFecVta)
 
-                            mStrFechaVta = mDtFecVta.ToString("yyyyMMdd")
-                        Catch ex As Exception
-                            WriteErrLog(strMsg & " - " & ex.Message)
-                            MsgBox(strMsg & vbCrLf + vbCrLf & ex.Message)
-                        End Try
+                        mStrFechaVta = mDtFecVta.ToString("yyyyMMdd")
                     Catch ex As Exception
                         WriteErrLog(strMsg & " - " & ex.Message)
                         MsgBox(strMsg & vbCrLf + vbCrLf & ex.Message)
-
-                        Exit Function
                     End Try
                 End If
 
@@ -783,12 +763,11 @@ Public Class FrmJuntar
     Sub GetResources()
         Try
             Dim resEntry As DictionaryEntry
-            Dim resName, resFilename As String
+            Dim resFilename As String
             Dim resData As Object
 
             mlstResourceFiles.Clear()
             For Each resEntry In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True).OfType(Of Object)
-                resName = resEntry.Key.ToString
                 resFilename = resEntry.Key.ToString.Replace("_", ".")
                 resData = resEntry.Value
                 If Not File.Exists(CurDir() & "/" & resFilename) Then
@@ -811,7 +790,6 @@ Public Class FrmJuntar
 
     Function SQLCmdDrop(ByVal dbName As String) As Boolean
         Dim strSQL As String
-        Dim retVal As Integer
         Dim strDbId As String = Replace(dbName, "]", "]]")
 
         Dim strConn As String = "Server=" & mStrSQLPdvSvr & ";uid=" & mStrSQLPdvUsr & ";pwd=" & mStrSQLPdvPas & ";"
@@ -834,15 +812,10 @@ Public Class FrmJuntar
                 cnx.Open()
                 Using cmd As New SqlClient.SqlCommand(strSQL, cnx)
                     cmd.Parameters.AddWithValue("@dbName", dbName)
-                    retVal = cmd.ExecuteScalar()
+                    cmd.ExecuteScalar()
                 End Using
                 cnx.Close()
             End Using
-            If retVal = 1 Then
-                SQLCmdDrop = True
-            Else
-                SQLCmdDrop = False
-            End If
             SQLCmdDrop = True
         Catch ex As Exception
             MsgBox(strMsg & vbCrLf + vbCrLf & ex.Message)
@@ -944,7 +917,6 @@ SELECT 0"
                 End Using
                 cnx.Close()
             End Using
-            SQLCmdDetach = True
             If retVal = 1 Then
                 SQLCmdDetach = True
             Else
@@ -1292,7 +1264,6 @@ SELECT 0"
     ''' then returns False, and JuntarVenta imports nothing.
     ''' </summary>
     Public Function RearrangePtr() As Boolean
-        Dim dt As New DataTable
         Dim newCon, newCve, newP As Integer
         Dim dic As Dictionary(Of String, DataRow)
         Dim col As DataColumn
@@ -1331,7 +1302,6 @@ SELECT 0"
                     newCon += 1
                 Next
                 PdvCta_1.Columns(0).ReadOnly = False
-                newCon = 0
                 PdvCta_1.DefaultView.Sort = "PdvCta_Con DESC"
                 PdvCta_1 = PdvCta_1.DefaultView.ToTable()
                 For Each dr As DataRow In PdvCta_1.Rows
@@ -1458,7 +1428,6 @@ SELECT 0"
                     newCon += 1
                 Next
                 PdvCta_2.Columns(0).ReadOnly = False
-                newCon = intCon + 1
 
                 PdvCta_2.DefaultView.Sort = "PdvCta_Con DESC"
                 PdvCta_2 = PdvCta_2.DefaultView.ToTable()
@@ -1544,7 +1513,6 @@ SELECT 0"
 #End Region
 
     Function FixNewPtr() As Boolean
-        Dim dt As New DataTable
         Dim intCon, intCve, intP, newCon, newCve, newP As Integer
         Dim dic As Dictionary(Of String, DataRow)
         Dim col, colCdx, colPag As DataColumn
@@ -1589,7 +1557,6 @@ SELECT 0"
 
                 'Proceso para PdvCta_Con
                 PdvCta_2.Columns(0).ReadOnly = False
-                newCon = intCon + 1
                 PdvCta_2.DefaultView.Sort = "PdvCta_Con DESC"
                 PdvCta_2 = PdvCta_2.DefaultView.ToTable()
 
@@ -1776,10 +1743,6 @@ SELECT 0"
             Exit Sub
         End If
 
-        PdvCta = New DataTable
-        PdvCdx = New DataTable
-        PdvPag = New DataTable
-
         PdvCta = PdvCta_1.Copy
         PdvCdx = PdvCdx_1.Copy
         PdvPag = PdvPag_1.Copy
@@ -1796,8 +1759,7 @@ SELECT 0"
         strFolderBK = Path.GetDirectoryName(strBKFilePath)
         strNameBk = Path.GetFileName(strBKFilePath)
         strFolderBK &= "/Original"
-        Dim strHoraOrg As String = File.GetLastWriteTime(strBKFilePath).ToString("yyyyMMdd_HHmmss")
-        strHoraOrg = DateTime.Now.ToString("yyyyMMdd_HHmmss")
+        Dim strHoraOrg As String = DateTime.Now.ToString("yyyyMMdd_HHmmss")
         ' A zip already at the new date's name is kept in Original under that name.
         strFileNameBk = strFolderBK & "/BK" & DTP1.Value.ToString("yyyyMMdd") & Path.GetExtension(strBKFilePath)
         strFileNameBk_T = strFolderBK & "/BK" & DTP1.Value.ToString("yyyyMMdd") & "_" & strHoraOrg & Path.GetExtension(strBKFilePath)
@@ -2030,15 +1992,13 @@ SELECT 0"
             Exit Function
         End Try
         Try
-            Dim dtEnvia As DataTable = New DataTable
-            dtEnvia = dt.Copy
+            Dim dtEnvia As DataTable = dt.Copy
             Dim dRows() As DataRow
             If dtEnvia.Columns.Contains("S") Then
                 dRows = dtEnvia.Select("S NOT LIKE 'd'", dtEnvia.Columns(0).ColumnName)
                 If dRows.Length > 0 Then
                     dtEnvia = dRows.CopyToDataTable
                 Else
-                    dtEnvia = New DataTable
                     dtEnvia = dt.Clone
                 End If
 

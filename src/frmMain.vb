@@ -40,7 +40,6 @@ Public Class FrmMain
 
     Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
         TxbSQLSvr.Text = System.Net.Dns.GetHostName() & "\SQLEXPRESS,1433"
-        mPathRootBin = CurDir() & "/"
         mPathRootBin = Path.GetFullPath("C:/SepPdv/")
         Directory.CreateDirectory(mPathRootBin)
         strDatFile = mPathRootBin + "/" + Path.GetFileNameWithoutExtension(Application.ExecutablePath) + ".dat"
@@ -223,15 +222,10 @@ Public Class FrmMain
 
                 If dtParam.Rows.Count > 0 Then
                     Try
-                        Try
-                            ' If the value does not parse, TryParse leaves mDtFecVta at
-                            ' Date.MinValue, and that becomes the sale date shown.
-                            Date.TryParse(dtParam.Rows(0)("PdvPrm_FecVta"), mDtFecVta)
-                            mStrFechaVta = mDtFecVta.ToString("yyyyMMdd")
-                        Catch ex As Exception
-                            WriteErrLog(strMsg & " - " & ex.Message)
-                            MsgBox(strMsg & vbCrLf & vbCrLf & ex.Message)
-                        End Try
+                        ' If the value does not parse, TryParse leaves mDtFecVta at
+                        ' Date.MinValue, and that becomes the sale date shown.
+                        Date.TryParse(dtParam.Rows(0)("PdvPrm_FecVta"), mDtFecVta)
+                        mStrFechaVta = mDtFecVta.ToString("yyyyMMdd")
                     Catch ex As Exception
                         WriteErrLog(strMsg & " - " & ex.Message)
                         MsgBox(strMsg & vbCrLf & vbCrLf & ex.Message)
@@ -458,8 +452,7 @@ Public Class FrmMain
             ' z7za_exe would be written as z7za.exe, the name the archive functions start from
             ' mPathRootBin. Existing files are never overwritten.
             For Each resEntry As DictionaryEntry In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True)
-                Dim strName As String = resEntry.Key.ToString()
-                strName = resEntry.Key.ToString.Replace("_", ".")
+                Dim strName As String = resEntry.Key.ToString.Replace("_", ".")
                 If Not File.Exists(CurDir() & "/" & strName) Then
 
                     ' resEntry.Value is passed late-bound. A resource that is not a byte array
@@ -489,7 +482,6 @@ Public Class FrmMain
     ''' </summary>
     Public Function SQLCmdDrop(ByVal dbName As String) As Boolean
         Dim acceptedSQLEx As Boolean
-        Dim intRes As Integer
         Dim strConSrc As String = "Server=" & mStrSQLPdvSvr & ";uid=" & mStrSQLPdvUsr & ";pwd=" & mStrSQLPdvPas & ";"
         ' SINGLE_USER WITH ROLLBACK IMMEDIATE ends other sessions on the database, so DROP does
         ' not fail on open connections. The name is checked through @dbName but has to be spliced
@@ -511,17 +503,11 @@ Public Class FrmMain
                 SQLCmSrc.Open()
                 Using SQLCmd As New SqlCommand(strSQlcmd, SQLCmSrc)
                     SQLCmd.Parameters.AddWithValue("@dbName", dbName)
-                    intRes = SQLCmd.ExecuteScalar()
+                    SQLCmd.ExecuteScalar()
 
                 End Using
                 SQLCmSrc.Close()
             End Using
-            If intRes = 1 Then
-                acceptedSQLEx = True
-            Else
-                acceptedSQLEx = False
-            End If
-
             ' The result is true whenever the batch runs without error, whether or not the
             ' database existed.
             acceptedSQLEx = True
@@ -622,7 +608,6 @@ Public Class FrmMain
                 SQLCmSrc.Close()
             End Using
 
-            acceptedSQLEx = True
             ' True only when the database existed and was detached; a missing database gives
             ' false.
             If intRes = 1 Then
@@ -854,8 +839,7 @@ Public Class FrmMain
         strFolderBK = Path.GetDirectoryName(strBKFilePath)
         strNameBk = Path.GetFileName(strBKFilePath)
         strFolderBK += "/Original"
-        Dim strOrgDate As String = File.GetLastWriteTime(strBKFilePath).ToString("yyyyMMdd_HHmmss")
-        strOrgDate = Date.Now.ToString("yyyyMMdd_HHmmss")
+        Dim strOrgDate As String = Date.Now.ToString("yyyyMMdd_HHmmss")
         ' Backups go to an "Original" folder beside the opened file. strFileNameBk keeps the
         ' name of the zip being replaced, BK plus the chosen date. strFileNameBk_T adds the
         ' current time, e.g. name_yyyyMMdd_HHmmss.zip, and is used when strFileNameBk already
@@ -1199,8 +1183,6 @@ Public Class FrmMain
         strDBNameNew = "BDPdv" & stBKFileDB & "_SepPdv"
 
 
-        Dim strYYYY As String = dtFecVtaNew.ToString("yyyy")
-        strNewZipName = "C:/SierraBDBak/Pdv/" & strYYYY & "/BK" & dtFecVtaNew.ToString("yyyyMMdd") & ".zip"
         ' The output zip is the opened file itself, so the worker moves the original into Original
         ' before zipping.
         strNewZipName = strBKFilePath
