@@ -604,7 +604,7 @@ Public Class FrmJuntar
             dgv1.AdvancedCellBorderStyle.Top = DataGridViewAdvancedCellBorderStyle.None
             dgv1.RowTemplate.ReadOnly = True
             dgv1.RowTemplate.Height = 18
-            dgv1.RowTemplate.Resizable = DataGridViewTriState.[False]
+            dgv1.RowTemplate.Resizable = DataGridViewTriState.False
             dgv1.ColumnHeadersDefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleLeft
             dgv1.ColumnHeadersHeight = 18
             dgv1.ColumnHeadersHeightSizeMode = DataGridViewColumnHeadersHeightSizeMode.DisableResizing
@@ -767,7 +767,7 @@ Public Class FrmJuntar
             Dim resData As Object
 
             mlstResourceFiles.Clear()
-            For Each resEntry In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True).OfType(Of Object)
+            For Each resEntry In My.Resources.ResourceManager.GetResourceSet(Globalization.CultureInfo.CurrentCulture, True, True)
                 resFilename = resEntry.Key.ToString.Replace("_", ".")
                 resData = resEntry.Value
                 If Not File.Exists(CurDir() & "/" & resFilename) Then
@@ -2043,7 +2043,7 @@ SELECT 0"
                 ' Every row goes in one batch; a count of 0 also means a single batch. The timeout
                 ' is 90 seconds.
                 bc.BatchSize = dtEnvia.Rows.Count
-                bc.BulkCopyTimeout = "90"
+                bc.BulkCopyTimeout = 90
                 bc.DestinationTableName = dtEnvia.TableName
 
                 bc.WriteToServer(dtEnvia)

@@ -60,11 +60,11 @@ Public Class FrmMain
         BtnSep.Enabled = False
         BtnSave.Enabled = False
         BtnModDate.Enabled = False
-        LblFecVta.Text = "Fecha de la Venta : " & String.Empty.PadLeft(10, CChar(" "))
+        LblFecVta.Text = "Fecha de la Venta : " & String.Empty.PadLeft(10, " "c)
 
-        LblOrdVta.Text = "Venta : " & String.Empty.PadLeft(13, CChar(" "))
-        LblOrdIva.Text = "Iva : " & String.Empty.PadLeft(13, CChar(" "))
-        LblOrdTotalVta.Text = "Total Venta : " & String.Empty.PadLeft(13, CChar(" "))
+        LblOrdVta.Text = "Venta : " & String.Empty.PadLeft(13, " "c)
+        LblOrdIva.Text = "Iva : " & String.Empty.PadLeft(13, " "c)
+        LblOrdTotalVta.Text = "Total Venta : " & String.Empty.PadLeft(13, " "c)
 
         GetResources()
 
@@ -129,7 +129,7 @@ Public Class FrmMain
             ' ReportProgress is only called while BGWLeer runs, because BGWDate_RunWorkerCompleted
             ' also calls this method on the UI thread. The 100 passed is ignored; the handler
             ' reads intBar and strMsg.
-            If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
+            If BGWLeer.IsBusy Then BGWLeer.ReportProgress(100)
 
             If File.Exists(strFile) Then
                 Directory.CreateDirectory(mPathRootBin & "tmpBD/")
@@ -139,19 +139,19 @@ Public Class FrmMain
                 ' there was nothing to drop.
                 If SQLCmdDrop(strDBName) Then
                     intBar = 16 : strMsg = "Extrayendo archivos."
-                    If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
+                    If BGWLeer.IsBusy Then BGWLeer.ReportProgress(100)
 
                     If Extract7z(strFile, mPathRootBin & "tmpBD/" & strDBName) Then
                         intBar = 32 : strMsg = "Adjuntando BD."
-                        If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
+                        If BGWLeer.IsBusy Then BGWLeer.ReportProgress(100)
 
                         If SQLCmdAttach(strDBName) Then
                             intBar = 48 : strMsg = "Leyendo Informacion."
-                            If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
+                            If BGWLeer.IsBusy Then BGWLeer.ReportProgress(100)
 
                             If ReadSQLDb(strDBName) Then
                                 intBar = 64 : strMsg = "Separando BD."
-                                If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
+                                If BGWLeer.IsBusy Then BGWLeer.ReportProgress(100)
 
                                 ' Dropping an attached database deletes its data files. The data
                                 ' is already in PdvCta, so the temporary folder can then be
@@ -160,12 +160,12 @@ Public Class FrmMain
 
                                 Directory.Delete(mPathRootBin & "tmpBD/", True)
                                 intBar = 80 : strMsg = "Calculando Totales."
-                                If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
+                                If BGWLeer.IsBusy Then BGWLeer.ReportProgress(100)
 
                                 CalcTotales()
 
                                 intBar = 100 : strMsg = "Finalizando."
-                                If BGWLeer.IsBusy Then : BGWLeer.ReportProgress(100) : End If
+                                If BGWLeer.IsBusy Then BGWLeer.ReportProgress(100)
 
                                 bolProc = True
                             Else
