@@ -10,7 +10,7 @@ Public Class FrmJuntar
     Dim strDBName As String 'Nombre de la BD
     Dim strBKFile As String 'Ruta del archivo de respaldo
     Dim strBKFilePath As String 'Ruta del archivo de respaldo
-    Dim strBKFilePath_2 As String 'Ruta del archivo de respaldo
+    Dim strBKFilePath_1 As String 'Ruta del archivo de respaldo
     Dim strFolderBK As String 'Carpeta donde se encuentra el archivo de respaldo
     Dim strNameBk As String 'Nombre del archivo de respaldo
     Dim strFileNameBk As String 'Nombre del archivo de respaldo
@@ -78,11 +78,11 @@ Public Class FrmJuntar
             Exit Sub
         End If
 
-        Dim strFile As String
+        Dim strYear As String
         ' The dialog opens in the current year's backup folder.
-        strFile = DateTime.Now.ToString("yyyy")
+        strYear = DateTime.Now.ToString("yyyy")
         Dim fichero As New System.Windows.Forms.OpenFileDialog With {
-                .InitialDirectory = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strFile),
+                .InitialDirectory = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strYear),
                 .FileName = "",
                 .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
 
@@ -105,10 +105,10 @@ Public Class FrmJuntar
             Exit Sub
         End If
 
-        Dim strFile As String
-        strFile = DateTime.Now.ToString("yyyy")
+        Dim strYear As String
+        strYear = DateTime.Now.ToString("yyyy")
         Dim fichero As New System.Windows.Forms.OpenFileDialog With {
-                .InitialDirectory = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strFile),
+                .InitialDirectory = Path.GetFullPath("C:/SierraBDBak/Pdv/" & strYear),
                 .FileName = "",
                 .Filter = "BK files |BK*.zip|all files (*.*)|*.*"}
 
@@ -117,7 +117,7 @@ Public Class FrmJuntar
             ' strBKFilePath must keep pointing to sale 1's file, because GrabarVenta builds the
             ' new backup from it. LeerVenta has already passed the path to RunWorkerAsync, so
             ' restoring it right after the call does not change what the worker reads.
-            strBKFilePath_2 = strBKFilePath
+            strBKFilePath_1 = strBKFilePath
             strBKFilePath = fichero.FileName
             intVenta = 2
             ' The tables are reset so a failed read does not leave an older sale 2 in memory.
@@ -126,7 +126,7 @@ Public Class FrmJuntar
             PdvPag_2 = New DataTable
 
             LeerVenta()
-            strBKFilePath = strBKFilePath_2
+            strBKFilePath = strBKFilePath_1
         End If
     End Sub
 
@@ -1266,25 +1266,24 @@ SELECT 0"
     Public Function RearrangePtr() As Boolean
         Dim newCon, newCve, newP As Integer
         Dim dic As Dictionary(Of String, DataRow)
-        Dim col As DataColumn
         Dim colCon, colSec, colCdx, colPag As DataColumn
         Dim intCon, intCve, intP, intS As Integer
         Try
 
             If PdvCta_1.Rows.Count > 0 Then
-                col = New DataColumn("F", GetType(Integer)) With {.AutoIncrementSeed = 0, .AutoIncrementStep = 1, .AutoIncrement = True}
-                colSec = New DataColumn("S", GetType(Integer)) With {.AutoIncrementSeed = 0, .AutoIncrementStep = 1, .AutoIncrement = True}
                 colCon = New DataColumn("F", GetType(Integer)) With {.AutoIncrementSeed = 0, .AutoIncrementStep = 1, .AutoIncrement = True}
+                colSec = New DataColumn("S", GetType(Integer)) With {.AutoIncrementSeed = 0, .AutoIncrementStep = 1, .AutoIncrement = True}
+                colCdx = New DataColumn("F", GetType(Integer)) With {.AutoIncrementSeed = 0, .AutoIncrementStep = 1, .AutoIncrement = True}
                 colPag = New DataColumn("F", GetType(Integer)) With {.AutoIncrementSeed = 0, .AutoIncrementStep = 1, .AutoIncrement = True}
 
                 If PdvCta_1.Columns.Contains("F") = False Then
-                    PdvCta_1.Columns.Add(col)
+                    PdvCta_1.Columns.Add(colCon)
                 End If
                 If PdvCta_1.Columns.Contains("S") = False Then
                     PdvCta_1.Columns.Add(colSec)
                 End If
                 If PdvCdx_1.Columns.Contains("F") = False Then
-                    PdvCdx_1.Columns.Add(colCon)
+                    PdvCdx_1.Columns.Add(colCdx)
                 End If
                 If PdvPag_1.Columns.Contains("F") = False Then
                     PdvPag_1.Columns.Add(colPag)
