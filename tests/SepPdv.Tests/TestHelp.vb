@@ -93,9 +93,14 @@ Module TestHelp
         Return Path.GetFullPath("C:/SierraBDBak/Pdv/" & Date.Now.Year & "/" & strName)
     End Function
 
+    ''' <summary>The folder of a sample sale in stubs/SqlServer/samples, as its backup zip holds it.</summary>
+    Function SampleDir(ByVal strDay As String) As String
+        Return Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay)
+    End Function
+
     ''' <summary>Zips a sample sale of stubs/SqlServer/samples, by default as the backup BK(day).zip of this year.</summary>
     Function ZipSample(ByVal strDay As String, Optional ByVal strZip As String = Nothing) As String
-        Return Zip(If(strZip, Backup("BK" & strDay & ".zip")), Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay))
+        Return Zip(If(strZip, Backup("BK" & strDay & ".zip")), SampleDir(strDay))
     End Function
 
     ''' <summary>Zips what a folder holds, with 7za.</summary>
@@ -119,7 +124,7 @@ Module TestHelp
         Dim strBd As String = mPathRootBin & "tmpBD/" & strName & "/bdpdv/"
         Directory.CreateDirectory(strBd)
         For Each strEnd As String In {"_Data.MDF", "_Log.LDF"}
-            File.Copy(Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay, "bdpdv", "BDPdv" & strDay & strEnd), strBd & strName.Replace("_SepPdv", "") & strEnd)
+            File.Copy(Path.Combine(SampleDir(strDay), "bdpdv", "BDPdv" & strDay & strEnd), strBd & strName.Replace("_SepPdv", "") & strEnd)
         Next
         Return strBd
     End Function
@@ -127,7 +132,7 @@ Module TestHelp
     ''' <summary>The tables of a sample sale, read from its data file.</summary>
     Function Sample(ByVal strDay As String) As DataSet
         Dim ds As New DataSet
-        ds.ReadXml(Path.Combine(RepoRoot, "stubs", "SqlServer", "samples", "BK" & strDay, "bdpdv", "BDPdv" & strDay & "_Data.MDF"), XmlReadMode.ReadSchema)
+        ds.ReadXml(Path.Combine(SampleDir(strDay), "bdpdv", "BDPdv" & strDay & "_Data.MDF"), XmlReadMode.ReadSchema)
         Return ds
     End Function
 
